@@ -46,7 +46,7 @@ Module modLogParser
 
 	Public Parsed(29) As String 'results
 
-	Private LastLogFileModified As DateTime,
+	Private LastLogFileModified As DateTime, LastLogFilePath As String = "",
 		LogFileContents As String() = {},
 		WhereToStartParsing As Integer = -1
 
@@ -88,10 +88,10 @@ Module modLogParser
 					  Optional ByVal BuffIn As String = "buff-in",
 					  Optional ByVal Buff_out As String = "buff-out")
 
-		' Nothing is parsed while the log's write time equals the one stored at the end of the
-		' last parse. The stored value starts as DateTime.MinValue, so the first call always
+		' Nothing is parsed while the same log's write time equals the one stored at the end of
+		' the last parse. The stored value starts as DateTime.MinValue, so the first call always
 		' proceeds.
-		If LastLogFileModified = File.GetLastWriteTime(Path.Combine(DNETC_Pathname, LogFile)) Then
+		If LastLogFilePath = Path.Combine(DNETC_Pathname, LogFile) AndAlso LastLogFileModified = File.GetLastWriteTime(Path.Combine(DNETC_Pathname, LogFile)) Then
 			'Log file wasn't modified since last read.
 			Exit Sub
 		End If
@@ -106,6 +106,9 @@ Module modLogParser
 			ProjectType = " "
 			ProjectTypeExt = ""
 		End If
+
+		Dnet_Exe_Name = dnetc_exe_name
+		modLogParser.LogFile = LogFile
 
 		'Reads out a log file into memory
 		LogFileContents = GetLogFileContents(DNETC_Pathname)
@@ -123,6 +126,7 @@ Module modLogParser
 		' The write time is taken after Cleanup_Log_File has possibly rewritten the file, so that
 		' rewrite does not force another parse on the next call.
 		LastLogFileModified = File.GetLastWriteTime(Path.Combine(DNETC_Pathname, LogFile))
+		LastLogFilePath = Path.Combine(DNETC_Pathname, LogFile)
 
 		'Reset the Parsed values to 0, the kept ones only when they have no value yet
 		For parseCounter As Integer = 0 To Parsed.Length - 1
@@ -142,8 +146,7 @@ Module modLogParser
 		Parsed(28) = FileVersionInfo.GetVersionInfo(Path.Combine(DNETC_Pathname, Dnet_Exe_Name & ".exe")).FileVersion
 		WhereToStartParsing = -1
 
-		' Neither thread is joined. The loop below and FillWorkLines run while these threads are
-		' still scanning LogFileContents and writing Parsed and the fetch/flush lists.
+		' The day reset of the fetch/flush totals (t2) finishes before the loop below adds to them.
 		If ProjectType = " " Then
 			Dim t As New Thread(Sub() Stage1ProjectType(CruncherType)) With {
 			   .IsBackground = True
@@ -155,6 +158,7 @@ Module modLogParser
 			.IsBackground = True
 		}
 		t2.Start()
+		t2.Join()
 		Try
 			'starting stage 2
 			'filling in the blanks and gather other data
@@ -178,7 +182,7 @@ Module modLogParser
 						Not LogFileContents(i).Contains("tag:") Then
 						'Its getting CPU info
 						x = LogFileContents(i).IndexOf("Automatic processor") + 26
-						Parsed(7) = LogFileContents(i).Substring(x, LogFileContents(i).IndexOf(" processor") - x)
+						Parsed(7) = LogFileContents(i).Substring(x, LogFileContents(i).IndexOf(" processor", x) - x)
 						Stage1Add(i)
 					ElseIf LogFileContents(i).Contains("using core") Then
 						x = LogFileContents(i).IndexOf("(") + 1
@@ -785,10 +789,10 @@ Module modLogParser
 		If ToParse.Contains(" packet") AndAlso ToParse.IndexOf("(") <> -1 Then
 			Try
 				Dim x As Integer = ToParse.IndexOf("(") + 1
-				' Reads the number between "(" and " stats" after dropping ".00", e.g. "(12.00
+				' Reads the number between "(" and " stats" with "." as the decimal mark, e.g. "(12.00
 				' stats units)" gives 12. A line without " stats" after the "(" throws, which is
 				' caught and returns 0.
-				Get_Stats_Units = CLng(ToParse.Substring(x, ToParse.IndexOf(" stats", x) - x).Replace(".00", "").Replace(".", ","))
+				Get_Stats_Units = CLng(Double.Parse(ToParse.Substring(x, ToParse.IndexOf(" stats", x) - x), Globalization.CultureInfo.InvariantCulture))
 			Catch ex As Exception
 			End Try
 		End If

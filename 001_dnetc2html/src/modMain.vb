@@ -199,7 +199,7 @@ Module modMain
                     ' get the info
 
                     If IsOffline AndAlso Pc > 0 Then
-                        DnetLogParser(DnetLogPath, DnetLogFile, Dnet_Exe_Name, Project, False, MyINI.INIRead(Path.Combine(DnetLogPath, CMDline), "buffers", "buffer-File-basename", "buff-in"), MyINI.INIRead(Path.Combine(DnetLogPath, CMDline), "buffers", "buffer-File-basename", "buff-out"))
+                        DnetLogParser(DnetLogPath, DnetLogFile, DnetName, Project, False, MyINI.INIRead(Path.Combine(DnetLogPath, CMDline), "buffers", "buffer-File-basename", "buff-in"), MyINI.INIRead(Path.Combine(DnetLogPath, CMDline), "buffers", "output-file-basename", "buff-out"))
                         ' save info
                         Info = Parsed(0)
                         ' The string is built in the same "==" order that the split above reads
@@ -221,9 +221,9 @@ Module modMain
                     TotalSut = TotalSut + CInt(Parsed(21))
                     TotalSud = TotalSud + CInt(Parsed(22))
 
-                    ' The rate is stored with a " keys/s" suffix that must be stripped before
-                    ' conversion. For example, "1234567 keys/s" becomes 1234567.
-                    TotalRate = TotalRate + CLng(Replace(Parsed(3), " keys/s", ""))
+                    ' The rate is stored with a " keys/s" (or " nodes/s") suffix and "." separators that
+                    ' must be stripped before conversion. For example, "1.234.567 keys/s" becomes 1234567.
+                    TotalRate = TotalRate + CLng(Replace(Replace(Replace(Parsed(3), " keys/s", ""), " nodes/s", ""), ".", ""))
 
 
                     ' The closing bracket keeps tokens from matching one another. For example,
@@ -295,17 +295,17 @@ Module modMain
                 GetTemplate = "<table align=" & Chr(34) & "center" & Chr(34) & " border=" & Chr(34) & "0" & Chr(34) & " cellspacing=" & Chr(34) & "0" & Chr(34) & " cellpadding=" & Chr(34) & "0" & Chr(34) & " width=" & Chr(34) & "30%" & Chr(34) & ">"
                 GetTemplate = GetTemplate & Environment.NewLine & "<tr id=" & Chr(34) & "bar" & Chr(34) & "><td align=" & Chr(34) & "center" & Chr(34) & ">What</td><td align=" & Chr(34) & "center" & Chr(34) & ">Value</td></tr>"
                 GetTemplate = GetTemplate & Environment.NewLine & "<tr id=" & Chr(34) & "msg" & Chr(34) & "><td align=" & Chr(34) & "center" & Chr(34) & ">PC name/CPU(s)</td><td align=" & Chr(34) & "center" & Chr(34) & ">[pcname]/[numcpu]</td></tr>"
-                GetTemplate = GetTemplate & Environment.NewLine & "<tr id=" & Chr(34) & "msg1" & Chr(34) & "><td align=" & Chr(34) & "center" & Chr(34) & ">Wu" & Chr(34) & "s Todo</td><td align=" & Chr(34) & "center" & Chr(34) & ">[wutodo] ([sutodo] stats units)</td></tr>"
-                GetTemplate = GetTemplate & Environment.NewLine & "<tr id=" & Chr(34) & "msg" & Chr(34) & "><td align=" & Chr(34) & "center" & Chr(34) & ">Wu" & Chr(34) & "s Done</td><td align=" & Chr(34) & "center" & Chr(34) & ">[wudone] ([sudone] stats units)</td></tr>"
+                GetTemplate = GetTemplate & Environment.NewLine & "<tr id=" & Chr(34) & "msg1" & Chr(34) & "><td align=" & Chr(34) & "center" & Chr(34) & ">Wu's Todo</td><td align=" & Chr(34) & "center" & Chr(34) & ">[wutodo] ([sutodo] stats units)</td></tr>"
+                GetTemplate = GetTemplate & Environment.NewLine & "<tr id=" & Chr(34) & "msg" & Chr(34) & "><td align=" & Chr(34) & "center" & Chr(34) & ">Wu's Done</td><td align=" & Chr(34) & "center" & Chr(34) & ">[wudone] ([sudone] stats units)</td></tr>"
                 GetTemplate = GetTemplate & Environment.NewLine & "<tr id=" & Chr(34) & "msg1" & Chr(34) & "><td align=" & Chr(34) & "center" & Chr(34) & ">Last Wu done</td><td align=" & Chr(34) & "center" & Chr(34) & ">[lwudone] ([sulwudone] stats units)</td></tr>"
                 GetTemplate = GetTemplate & Environment.NewLine & "<tr id=" & Chr(34) & "msg" & Chr(34) & "><td align=" & Chr(34) & "center" & Chr(34) & ">Time of that wu</td><td align=" & Chr(34) & "center" & Chr(34) & ">[lwutime]</td></tr>"
                 GetTemplate = GetTemplate & Environment.NewLine & "<tr id=" & Chr(34) & "msg1" & Chr(34) & "><td align=" & Chr(34) & "center" & Chr(34) & ">Last Avarage Rate</td><td align=" & Chr(34) & "center" & Chr(34) & ">[lar]</td></tr>"
-                GetTemplate = GetTemplate & Environment.NewLine & "<tr id=" & Chr(34) & "msg" & Chr(34) & "><td align=" & Chr(34) & "center" & Chr(34) & ">Summary Wu" & Chr(34) & "s</td><td align=" & Chr(34) & "center" & Chr(34) & ">[sumwu] ([susum] stats units)</td></tr>"
-                GetTemplate = GetTemplate & Environment.NewLine & "<tr id=" & Chr(34) & "msg1" & Chr(34) & "><td align=" & Chr(34) & "center" & Chr(34) & ">Summary Rate</td><td align=" & Chr(34) & "center" & Chr(34) & ">[sumrate]<td></tr>"
-                GetTemplate = GetTemplate & Environment.NewLine & "<tr id=" & Chr(34) & "msg" & Chr(34) & "><td align=" & Chr(34) & "center" & Chr(34) & ">Summary Time</td><td align=" & Chr(34) & "center" & Chr(34) & ">[sumtime]<td></tr>"
+                GetTemplate = GetTemplate & Environment.NewLine & "<tr id=" & Chr(34) & "msg" & Chr(34) & "><td align=" & Chr(34) & "center" & Chr(34) & ">Summary Wu's</td><td align=" & Chr(34) & "center" & Chr(34) & ">[sumwu] ([susum] stats units)</td></tr>"
+                GetTemplate = GetTemplate & Environment.NewLine & "<tr id=" & Chr(34) & "msg1" & Chr(34) & "><td align=" & Chr(34) & "center" & Chr(34) & ">Summary Rate</td><td align=" & Chr(34) & "center" & Chr(34) & ">[sumrate]</td></tr>"
+                GetTemplate = GetTemplate & Environment.NewLine & "<tr id=" & Chr(34) & "msg" & Chr(34) & "><td align=" & Chr(34) & "center" & Chr(34) & ">Summary Time</td><td align=" & Chr(34) & "center" & Chr(34) & ">[sumtime]</td></tr>"
                 GetTemplate = GetTemplate & Environment.NewLine & "<tr id=" & Chr(34) & "msg1" & Chr(34) & "><td align=" & Chr(34) & "center" & Chr(34) & ">Time till empty Buffer</td><td align=" & Chr(34) & "center" & Chr(34) & ">[ttc]</td></tr>"
-                GetTemplate = GetTemplate & Environment.NewLine & "<tr id=" & Chr(34) & "msg" & Chr(34) & "><td align=" & Chr(34) & "center" & Chr(34) & ">WU" & Chr(34) & "s fetched/times</td><td align=" & Chr(34) & "center" & Chr(34) & ">[wufetch]  ([sufetch] stats units)/[wufetchtime]</td></tr>"
-                GetTemplate = GetTemplate & Environment.NewLine & "<tr id=" & Chr(34) & "msg1" & Chr(34) & "><td align=" & Chr(34) & "center" & Chr(34) & ">WU" & Chr(34) & "s flushed/times</td><td align=" & Chr(34) & "center" & Chr(34) & ">[wuflush] ([suflush] stats units)/[wuflushtime]</td></tr>"
+                GetTemplate = GetTemplate & Environment.NewLine & "<tr id=" & Chr(34) & "msg" & Chr(34) & "><td align=" & Chr(34) & "center" & Chr(34) & ">WU's fetched/times</td><td align=" & Chr(34) & "center" & Chr(34) & ">[wufetch]  ([sufetch] stats units)/[wufetchtime]</td></tr>"
+                GetTemplate = GetTemplate & Environment.NewLine & "<tr id=" & Chr(34) & "msg1" & Chr(34) & "><td align=" & Chr(34) & "center" & Chr(34) & ">WU's flushed/times</td><td align=" & Chr(34) & "center" & Chr(34) & ">[wuflush] ([suflush] stats units)/[wuflushtime]</td></tr>"
                 GetTemplate = GetTemplate & Environment.NewLine & "<tr id=" & Chr(34) & "msg" & Chr(34) & "><td align=" & Chr(34) & "center" & Chr(34) & ">Core</td><td align=" & Chr(34) & "center" & Chr(34) & ">[core]</td></tr>"
                 GetTemplate = GetTemplate & Environment.NewLine & "<tr id=" & Chr(34) & "msg1" & Chr(34) & "><td align=" & Chr(34) & "center" & Chr(34) & ">Dnetc Version</td><td align=" & Chr(34) & "center" & Chr(34) & ">[dversion]</td></tr>"
                 GetTemplate = GetTemplate & Environment.NewLine & "</table><p />"
