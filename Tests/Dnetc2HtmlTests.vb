@@ -147,8 +147,8 @@ Public Class Dnetc2HtmlTests
 
     <Fact>
     Public Sub ClockFormatsDurations()
-        Assert.Equal(" 1D 1:01:01.0", dnetc_2_html.modMain.Clock(90061000))
-        Assert.Equal("2 Months 1W 0:00:05", dnetc_2_html.modMain.Clock(9 * 7 * 86400 + 5, True, True, False, False))
-        Assert.Equal(" 49:00:00", dnetc_2_html.modMain.Clock(49 * 3600, False, False, False, False))
+        Assert.Equal(" 1D 1:01:01.0", dnetc_2_html.modInfo.Clock(90061000))
+        Assert.Equal("2 Months 1W 0:00:05", dnetc_2_html.modInfo.Clock(9 * 7 * 86400 + 5, True, True, False, False))
+        Assert.Equal(" 49:00:00", dnetc_2_html.modInfo.Clock(49 * 3600, False, False, False, False))
     End Sub
 End Class

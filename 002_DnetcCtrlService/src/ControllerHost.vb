@@ -158,10 +158,10 @@ Public NotInheritable Class ControllerHost
     ''' The day's highest counts, loaded at start and saved on shutdown and reset. They are plain
     ''' properties with no lock of their own.
     ''' </summary>
-    Public Property MaxDoneWu As Long
-    Public Property MaxTodoWu As Long
-    Public Property MaxDoneSu As Long
-    Public Property MaxTodoSu As Long
+    Public Property MaxDoneWu As Long Implements IControllerContext.MaxDoneWu
+    Public Property MaxTodoWu As Long Implements IControllerContext.MaxTodoWu
+    Public Property MaxDoneSu As Long Implements IControllerContext.MaxDoneSu
+    Public Property MaxTodoSu As Long Implements IControllerContext.MaxTodoSu
 
     Public ReadOnly Property ParserBusy As Boolean Implements IControllerContext.ParserBusy
         Get

@@ -427,7 +427,7 @@ Public NotInheritable Class DnetcLogParser
         ' state stands. Each such line costs one process lookup. The lowercase "using" catches
         ' "using core" lines.
         If line.IndexOf("Shutdown", StringComparison.Ordinal) >= 0 Then
-            snap.RunState = If(IsClientProcessAlive(), ClientRunState.Running, ClientRunState.Stopped)
+            snap.RunState = If(IsClientProcessAlive(), ClientRunState.Running, ClientRunState.Shutdown)
         ElseIf line.IndexOf("Paused", StringComparison.Ordinal) >= 0 Then
             If IsClientProcessAlive() Then snap.RunState = ClientRunState.Paused
         ElseIf line.IndexOf("Running", StringComparison.Ordinal) >= 0 OrElse
@@ -645,7 +645,7 @@ Public NotInheritable Class DnetcLogParser
         If snap.ProjectExtension.Length = 0 Then Return Fail("No log file, and no buffer file found to identify the project.")
 
         ApplyBufferCounts(snap)
-        snap.RunState = If(IsClientProcessAlive(), ClientRunState.Running, ClientRunState.Stopped)
+        snap.RunState = If(IsClientProcessAlive(), ClientRunState.Running, ClientRunState.Shutdown)
 
         ' This overwrites any message ApplyBufferCounts left under BuffersOnly. A buffers-only
         ' snapshot has no rates, transfers or work-unit detail, and the daily ledgers are not

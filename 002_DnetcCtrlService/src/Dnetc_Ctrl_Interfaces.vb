@@ -27,6 +27,10 @@ Public Interface IControllerContext
     ReadOnly Property Settings As Dnetc_Ctrl_Service.SettingsRegistry
     ReadOnly Property Processes As DnetcProcessTracker
     ReadOnly Property Parser As Dnetc_Ctrl_Service.DnetcLogParser
+    ReadOnly Property MaxDoneWu As Long
+    ReadOnly Property MaxTodoWu As Long
+    ReadOnly Property MaxDoneSu As Long
+    ReadOnly Property MaxTodoSu As Long
     ReadOnly Property ParserBusy As Boolean
     ''' <summary>
     ''' Returns a Boolean, so callers have to handle the timeout case rather than assume the
