@@ -18,21 +18,27 @@ Public Module TestRun
     ''' </summary>
     Public Function RunProgram(exeName As String, args As String, Optional timeoutMs As Integer = 60000) As String
         Dim appDir = NewTempDir()
-        For Each name In {exeName, "libkernel32.so"}
-            File.Copy(Path.Combine(BinDir, name), Path.Combine(appDir, name))
-        Next
-        Dim psi As New ProcessStartInfo("mono", """" & Path.Combine(appDir, exeName) & """ " & args) With {
-            .UseShellExecute = False, .WorkingDirectory = appDir}
-        psi.EnvironmentVariables("LANG") = "C"
-        psi.EnvironmentVariables("LC_ALL") = "C"
-        psi.EnvironmentVariables("MONO_IOMAP") = "all"
-        Using p = Process.Start(psi)
+        Using p = StartProgram(appDir, exeName, args)
             If Not p.WaitForExit(timeoutMs) Then
                 p.Kill()
                 Throw New TimeoutException(exeName & " " & args)
             End If
         End Using
         Return appDir
+    End Function
+
+    ''' <summary>Starts a copy of an exe, its config, Newtonsoft.Json and the native stand-ins from appDir.</summary>
+    Public Function StartProgram(appDir As String, exeName As String, args As String) As Process
+        For Each name In {exeName, exeName & ".config", "Newtonsoft.Json.dll", "libkernel32.so"}
+            If File.Exists(Path.Combine(BinDir, name)) Then File.Copy(Path.Combine(BinDir, name), Path.Combine(appDir, name), True)
+        Next
+        Dim psi As New ProcessStartInfo("mono", """" & Path.Combine(appDir, exeName) & """ " & args) With {
+            .UseShellExecute = False, .WorkingDirectory = appDir}
+        psi.EnvironmentVariables("LANG") = "C"
+        psi.EnvironmentVariables("LC_ALL") = "C"
+        psi.EnvironmentVariables("MONO_IOMAP") = "all"
+        psi.EnvironmentVariables("TMPDIR") = appDir
+        Return Process.Start(psi)
     End Function
 
     ''' <summary>Lays a client folder: its dnetc.ini with buffer names, its log and an empty dnetc.exe.</summary>

@@ -201,12 +201,12 @@ Public NotInheritable Class ControllerHost
     Public Sub RequestShutdown() Implements IControllerContext.RequestShutdown
         ' Runs on a pool thread so the current request can finish its reply. The 250 ms pause
         ' gives that reply time to go out before the server stops listening. Only an interactive
-        ' run ends the process here.
+        ' or --console run ends the process here.
         ThreadPool.QueueUserWorkItem(
             Sub()
                 Thread.Sleep(250)
                 Shutdown()
-                If Environment.UserInteractive Then Environment.Exit(0)
+                If Environment.UserInteractive OrElse ServiceMain.ConsoleRun Then Environment.Exit(0)
             End Sub)
     End Sub
 

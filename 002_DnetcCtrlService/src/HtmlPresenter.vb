@@ -11,8 +11,8 @@ Imports Newtonsoft.Json
 Public NotInheritable Class HtmlPresenter
 
     ''' <summary>
-    ''' One constant sets both the server's rate window and the browser's polling interval, so
-    ''' changing it keeps the two in step.
+    ''' One constant sets both the server's rate window and the browser's polling interval (one
+    ''' second longer, so timer jitter never lands inside the window), keeping the two in step.
     ''' </summary>
     Public Const ClientTimeoutSeconds As Integer = 5
     ''' <summary>
@@ -292,8 +292,8 @@ Public NotInheritable Class HtmlPresenter
         _script.AppendLine("            }")
         _script.AppendLine("        }")
 
-        ' 1000 × 5 gives 5000 ms between polls.
-        _script.AppendLine($"        setInterval(refreshData, {(1000 * ClientTimeoutSeconds).ToString(Globalization.CultureInfo.InvariantCulture)});")
+        ' 1000 × (5 + 1) gives 6000 ms between polls.
+        _script.AppendLine($"        setInterval(refreshData, {(1000 * (ClientTimeoutSeconds + 1)).ToString(Globalization.CultureInfo.InvariantCulture)});")
         ' The first fetch starts as soon as the page loads, instead of after a full interval.
         _script.AppendLine("        document.addEventListener('DOMContentLoaded', refreshData);")
         _script.AppendLine("    </script>")

@@ -24,6 +24,9 @@ Public Module ServiceMain
     ''' gets a chance to read what the last command printed.</summary>
     Private _ownsConsole As Boolean
 
+    ''' <summary>True for a --console run, which unloadme ends like an interactive one.</summary>
+    Friend ConsoleRun As Boolean
+
     <DllImport("kernel32.dll", SetLastError:=True)>
     Private Function AttachConsole(processId As Integer) As Boolean
     End Function
@@ -246,6 +249,7 @@ Public Module ServiceMain
             End Try
         ElseIf args.Any(Function(arg) String.Equals(arg, "--console", StringComparison.OrdinalIgnoreCase)) Then
             EnsureConsole()
+            ConsoleRun = True
             Try
                 Return RunInteractive()
             Finally

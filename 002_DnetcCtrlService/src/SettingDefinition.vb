@@ -53,9 +53,8 @@ Public NotInheritable Class SettingDefinition
 
             Case ValueKind.DateValue
                 Dim parsedDate As Date
-                ' This parse follows the current culture, while the result is always written
-                ' as dd/MM/yyyy, e.g. "23/12/2099".
-                If Not Date.TryParse(If(value, String.Empty).Trim(), parsedDate) Then
+                ' Read and written as day/month/year whatever the culture, e.g. "23/12/2099".
+                If Not Date.TryParseExact(If(value, String.Empty).Trim(), "d/M/yyyy", CultureInfo.InvariantCulture, DateTimeStyles.None, parsedDate) Then
                     Return Label & ": Your date isn't parsed as a date try day/month/year (dd/mm/yyyy i.e. 23/12/2099)"
                 End If
 
