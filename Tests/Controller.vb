@@ -29,9 +29,9 @@ Public NotInheritable Class Controller
         Loop
     End Sub
 
-    ''' <summary>Waits up to 30 s for a condition the controller reaches by itself.</summary>
-    Public Shared Sub WaitFor(condition As Func(Of Boolean))
-        Dim deadline = DateTime.UtcNow.AddSeconds(30)
+    ''' <summary>Waits (30 s by default) for a condition the controller reaches by itself.</summary>
+    Public Shared Sub WaitFor(condition As Func(Of Boolean), Optional seconds As Integer = 30)
+        Dim deadline = DateTime.UtcNow.AddSeconds(seconds)
         Do Until condition()
             If DateTime.UtcNow > deadline Then Throw New TimeoutException("controller never got there")
             Threading.Thread.Sleep(200)

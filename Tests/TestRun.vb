@@ -33,12 +33,16 @@ Public Module TestRun
             If File.Exists(Path.Combine(BinDir, name)) Then File.Copy(Path.Combine(BinDir, name), Path.Combine(appDir, name), True)
         Next
         Dim psi As New ProcessStartInfo("mono", """" & Path.Combine(appDir, exeName) & """ " & args) With {
-            .UseShellExecute = False, .WorkingDirectory = appDir}
+            .UseShellExecute = False, .WorkingDirectory = appDir, .RedirectStandardOutput = True, .RedirectStandardError = True}
         psi.EnvironmentVariables("LANG") = "C"
         psi.EnvironmentVariables("LC_ALL") = "C"
         psi.EnvironmentVariables("MONO_IOMAP") = "all"
         psi.EnvironmentVariables("TMPDIR") = appDir
-        Return Process.Start(psi)
+        ' What it and its children print is read and dropped, so no pipe fills up.
+        Dim p = Process.Start(psi)
+        p.BeginOutputReadLine()
+        p.BeginErrorReadLine()
+        Return p
     End Function
 
     ''' <summary>Lays a client folder: its dnetc.ini with buffer names, its log and an empty dnetc.exe.</summary>
@@ -71,6 +75,20 @@ Public Module TestRun
             s & done & " packets (" & doneUnits & " stats units) are in" & vbLf &
             pad & bufferOut & ext & vbLf
     End Function
+
+    ''' <summary>A buffer file as the client writes it: the DNB1 header, then 176 bytes a packet of 16 stats units.</summary>
+    Public Sub WriteBuffer(path As String, packets As Integer, Optional magic As String = "DNB1")
+        Using w As New BinaryWriter(File.Create(path))
+            w.Write(Text.Encoding.ASCII.GetBytes(magic))
+            w.Write(CUInt(packets))
+            w.Write(CULng(16 * packets))
+            w.Write(New Byte(15) {})
+            For i = 1 To packets
+                w.Write(CULng(16))
+                w.Write(New Byte(167) {})
+            Next
+        End Using
+    End Sub
 
     Public Function Header(stamp As String) As String
         Return "[" & stamp & " UTC] Automatic processor type: AMD Ryzen 7 5800X processor." & vbLf &

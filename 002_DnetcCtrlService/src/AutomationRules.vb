@@ -409,7 +409,8 @@ Public NotInheritable Class AutomationRules
         Try
             If _driverCrash Then Exit Sub
             If ParsedLong(1) > _context.Settings.ReadNumber("fetchlvl") Then Exit Sub
-            If _context.Processes.HasStatus(DNetcStatus.fetch) Then Exit Sub
+            ' The update launched below counts as a fetch too.
+            If _context.Processes.HasStatus(DNetcStatus.fetch) OrElse _context.Processes.HasStatus(DNetcStatus.update) Then Exit Sub
 
             If Not modLogParser.HasInternet(sPingUrl) Then
                 Log.Write("Tried to ping: " & If(sPingUrl.Length = 0, "DEFAULT", sPingUrl) & " and no HttpResponse.")

@@ -56,8 +56,8 @@ Public NotInheritable Class ClientController
             If helper Is Nothing Then Return False 'Could not be started; don't mark anything as a running
             _processes.Refresh(ClientExeName, status) ' -> the new process gets registered
             ' Reaping runs on the thread pool so the request returns without waiting for the
-            ' helper.
-            ThreadPool.QueueUserWorkItem(Sub() Reap(helper, switch))  'The helper should exit at once; its Exited event alone can miss that, so it is reaped with a watchdog.
+            ' helper. The client itself (no switch) is no helper and keeps running.
+            If switch.Length > 0 Then ThreadPool.QueueUserWorkItem(Sub() Reap(helper, switch))  'The helper should exit at once; its Exited event alone can miss that, so it is reaped with a watchdog.
             Return True
         Catch ex As Exception
             _log("ClientController: launching '" & switch & "' failed: " & ex.Message)
@@ -232,6 +232,9 @@ Public NotInheritable Class ClientController
                 End If
                 _log(ctx.ClientIp & " :: FetchFlush: Flushing")
                 ctx.SendPair("Message", If(doBoth, "Updating buffers", "Flushing buffers"), Net.HttpStatusCode.OK)
+                Return
+            Else
+                ctx.SendPair("Message", "An update is already running", Net.HttpStatusCode.OK)
                 Return
             End If
         End If

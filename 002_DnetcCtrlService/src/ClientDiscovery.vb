@@ -212,9 +212,9 @@ Public NotInheritable Class ClientDiscovery
         End If
 
         Dim baseFile As String = Path.GetFileName(basePath)
-        ' dnetc.log gives the pattern dnetc.log*. A configured name ending in a separator has
-        ' no file name and matches every file in the folder.
-        Dim pattern As String = If(baseFile.Length = 0, "*", baseFile & "*")
+        ' dnetc.log gives the pattern dnetc.log*, and dnetc (a rotate prefix) dnetc*.log. A
+        ' configured name ending in a separator has no file name and matches every file in the folder.
+        Dim pattern As String = If(baseFile.Length = 0, "*", baseFile & If(Path.HasExtension(baseFile), "*", "*.log"))
 
         Try
             Dim resolved As String = Directory.GetFiles(folder, pattern) _

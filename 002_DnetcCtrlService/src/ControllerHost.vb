@@ -216,6 +216,8 @@ Public NotInheritable Class ControllerHost
     ''' </summary>
     Friend Sub SetClientLocation(sClientPath As String, sExeName As String, sLogPath As String)
         SyncLock Me._sync
+            ' A client found somewhere else is a new connection: its pause reasons start afresh.
+            If Not String.Equals(Me._clientPath, If(sClientPath, ""), StringComparison.OrdinalIgnoreCase) Then Me._pause.Reset()
             Me._clientPath = If(sClientPath, "")
             Me._clientExeName = If(sExeName, "")
             Me._clientLogPath = If(sLogPath, "")

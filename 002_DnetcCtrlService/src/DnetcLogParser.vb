@@ -1214,6 +1214,11 @@ Public NotInheritable Class DnetcLogParser
             ' An empty day never resets a tally. An anchor whose stamp gave no date leaves the
             ' running totals as they are.
             If String.IsNullOrEmpty(newDay) OrElse String.Equals(newDay, Day, StringComparison.Ordinal) Then Return
+            ' The first day seen keeps what was counted before it in the same parse.
+            If Day.Length = 0 Then
+                Day = newDay
+                Return
+            End If
             Reset(newDay)
         End Sub
 

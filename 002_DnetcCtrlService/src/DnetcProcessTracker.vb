@@ -6,7 +6,7 @@
 ''' <para>
 ''' A process is taken to be a client where the file description in its
 ''' main module's version metadata contains the distributed.net or proxy
-''' marker.
+''' marker, or whose process name is the client's exe name handed to <c>Refresh</c>.
 ''' </para>
 ''' </summary>
 
@@ -109,13 +109,13 @@ Public NotInheritable Class DnetcProcessTracker
 
             ' Pruning first frees the ids of dead clients for reuse and lets DiscoverNew see an
             ' empty list and assign main.
-            PruneDead(seenAt)
-            DiscoverNew(seenAt, statusForNew)
+            PruneDead(seenAt, clientExeName)
+            DiscoverNew(seenAt, statusForNew, clientExeName)
         End SyncLock
 
     End Sub
 
-    Private Sub PruneDead(seenAt As Date)
+    Private Sub PruneDead(seenAt As Date, clientExeName As String)
 
         For i As Integer = _clients.Count - 1 To 0 Step -1
             Dim client As DnetClientdata = _clients(i)
@@ -123,7 +123,7 @@ Public NotInheritable Class DnetcProcessTracker
                 Using proc As Process = Process.GetProcessById(client.ProcessId)
                     ' IsDnetcProcess is False when the module cannot be read, so such a client is
                     ' removed. A reused id that now belongs to another program is removed too.
-                    If Not IsDnetcProcess(proc) Then
+                    If Not IsDnetcProcess(proc, clientExeName) Then
                         _log.Write("SERVICE :: Dnet client with pid:" & client.ProcessId & " (" & client.Status.ToString & ") is no more")
                         _clients.RemoveAt(i)
                     Else
@@ -146,13 +146,13 @@ Public NotInheritable Class DnetcProcessTracker
 
     End Sub
 
-    Private Sub DiscoverNew(seenAt As Date, statusForNew As DNetcStatus)
+    Private Sub DiscoverNew(seenAt As Date, statusForNew As DNetcStatus, clientExeName As String)
 
         Dim known As New HashSet(Of Integer)(_clients.Select(Function(c) c.ProcessId))
         For Each proc As Process In Process.GetProcesses()
             Try
                 If known.Contains(proc.Id) Then Continue For
-                If Not IsDnetcProcess(proc) Then Continue For
+                If Not IsDnetcProcess(proc, clientExeName) Then Continue For
                 ' Only the first client added while the list is empty becomes main, since Count
                 ' grows after each Add.
                 Dim status = If(_clients.Count = 0,
@@ -174,8 +174,9 @@ Public NotInheritable Class DnetcProcessTracker
 
     End Sub
 
-    Private Shared Function IsDnetcProcess(p As Process) As Boolean
+    Private Shared Function IsDnetcProcess(p As Process, clientExeName As String) As Boolean
         Try
+            If Not String.IsNullOrEmpty(clientExeName) AndAlso String.Equals(p.ProcessName, clientExeName, StringComparison.OrdinalIgnoreCase) Then Return True
             Dim info As FileVersionInfo = FileVersionInfo.GetVersionInfo(p.MainModule.FileName)
             Dim desc As String = info.FileDescription
             If String.IsNullOrEmpty(desc) Then Return False

@@ -213,7 +213,8 @@ Public NotInheritable Class ParseScheduler
 
     Private Sub OnLogCreated(sender As Object, e As FileSystemEventArgs)
         _context.Log.Write(e.FullPath & " was created")
-        ' Any file created in the watched log folder becomes the client log path.
+        ' A new log created in the watched log folder (a rotated one) becomes the client log path.
+        If Not e.FullPath.EndsWith(".log", StringComparison.OrdinalIgnoreCase) Then Return
         _host.SetClientLocation(_context.ClientPath, _context.ClientExeName, e.FullPath)
         RequestParse()
     End Sub

@@ -120,6 +120,12 @@ Public NotInheritable Class PauseArbiter
       End If
     End SyncLock
 
+    ' A pause nobody here asked for was made at the client: keep it instead of undoing it.
+    If clientPaused Then
+      AdoptExternalPause()
+      Return
+    End If
+
     _log.Write("PAUSE :: client is " & If(clientPaused, "paused", "running") & " but should be " & If(shouldPause, "paused", "running") & " (" & Describe() & "), correcting")
     Issue(pause:=shouldPause, why:="reconcile")
   End Sub
