@@ -44,6 +44,7 @@ Public Enum ServiceResponse
     timeout = 1
     nodata = 2
     olddata = 3
+    unreachable = 4
 End Enum
 
 ''' <summary>

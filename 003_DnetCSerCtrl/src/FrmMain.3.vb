@@ -10,10 +10,89 @@ Partial Public Class FrmMain
 
 #Region "Threading code"
 
+    ' True while a poll round is awaiting; the single and the fleet rounds share it.
+    Private _polling As Boolean
+    Private _pollCancel As New Threading.CancellationTokenSource
+    ' The totals of the last complete fleet round.
+    Private _totals As New FleetTotals
+    ' True while the debug window is open, so the polls ask for the work lines too.
+    Public DebugOpen As Boolean
 
+    ' Cancels the round still out, if any, and gives the token of the next one.
+    Private Function NewPollToken() As Threading.CancellationToken
+        _pollCancel.Cancel()
+        _pollCancel = New Threading.CancellationTokenSource
+        Return _pollCancel.Token
+    End Function
 
+    ' Polls now (the fleet or the selected client) and starts the countdown to the next poll again.
+    Public Sub RefreshData()
+        _secondsUntilRefresh = DataRefreshSeconds
+        If _fleetView Then
+            Observe(PollFleetAsync(), Sub(ex) Logging.DumpStringTofile(ex, "FrmMain: PollFleetAsync", ""))
+        Else
+            Observe(PollSelectedAsync(), Sub(ex) Logging.DumpStringTofile(ex, "FrmMain: PollSelectedAsync", ""))
+        End If
+    End Sub
+
+    Private Sub TmrSerCtrl_Tick(sender As Object, e As EventArgs) Handles tmrSerCtrl.Tick
+        _secondsUntilRefresh -= tmrSerCtrl.Interval \ 1000
+        If _secondsUntilRefresh <= 0 Then RefreshData()
+    End Sub
+
+    ' The selected client is a fleet of one: RenderFleet fills the bars, the todo and done lines,
+    ' the tray and the taskbar, then the client's own details replace the fleet's "Multi" texts.
+    Private Sub RenderSingleClient()
+        RenderFleet(FleetTotals.FromClients({CurrentClient}))
+        Try
+            With CurrentClient
+                gbFrame.Text = .PcName & " [" & .DNET_State & "]"
+                ss3lbl2.Text = .DNET_Path
+                ss3lbl2.ToolTipText = .DNET_ExeName
+                ss3lbl4.Text = .DNET_Id
+                ss3lbl4.ToolTipText = "Account"
+                ss1lbl5.Visible = False
+                ss2lbl1.Text = .Data.TimelastWUdone
+                ss2lbl2.Text = .Data.TimeToComplete
+                ss2lbl2.ToolTipText = .Data.Estimatedtimeofwu
+                ss2lbl3.Text = .Data.WuInfoCurrent
+                ss2lbl3.ToolTipText = .Data.Core
+            End With
+        Catch ex As Exception
+            Logging.DumpStringTofile(ex, "FrmMain: RenderSingleClient", "")
+        End Try
+    End Sub
+
+    ' Says on the window and in the tray that the selected client gave nothing this round.
+    Private Sub ShowPollFailure(fo As FetchOutcome)
+        Logging.WriteLine(fo.Failure)
+        ss3lbl1.Text = If(fo.Response = ServiceResponse.unreachable, "Unreachable", "No data")
+        ss3lbl1.ToolTipText = fo.Failure
+        SetTrayIcon("exclamation", Function() My.Resources.dnet_cow_128_exlamation)
+        SetNotifyIconText(TrayIcon1, ss3lbl1.Text & ": " & fo.Failure)
+        TrayIcon1.Visible = True
+    End Sub
+
+    ' A NotifyIcon takes at most 63 characters; a longer text is cut.
+    Private Shared Sub SetNotifyIconText(oIcon As NotifyIcon, sText As String)
+        oIcon.Text = If(sText.Length > 63, sText.Substring(0, 63), sText)
+    End Sub
 
 #End Region
+
+    Private Sub FrmMain_Load(sender As Object, e As EventArgs) Handles MyBase.Load
+        CtrlSettings.Load(IO.Path.Combine(Application.StartupPath, "dnetc_ctrl.ini"))
+        RefreshData()
+        tmrSerCtrl.Enabled = True
+    End Sub
+
+    Private Sub FrmMain_FormClosing(sender As Object, e As FormClosingEventArgs) Handles Me.FormClosing
+        tmrSerCtrl.Enabled = False
+        CtrlSettings.SaveWindowPosition(Left, Top)
+        CtrlSettings.BumpUseCount()
+        DnetcServiceClient.ShutDown()
+        CtrlIcons.ReleaseAll()
+    End Sub
 
 
 End Class

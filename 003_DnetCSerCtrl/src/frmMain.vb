@@ -590,6 +590,11 @@ Partial Public Class FrmMain
 
 
     '====================== Form Designer ======================
+    Public Sub New()
+        InitializeComponent()
+        Logging = New DebugWriter("dnetc_ser_ctrl_console")
+    End Sub
+
     'Form overrides dispose to clean up the component list.
     <System.Diagnostics.DebuggerNonUserCode()>
     Protected Overrides Sub Dispose(ByVal disposing As Boolean)

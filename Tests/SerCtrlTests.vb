@@ -1,0 +1,130 @@
+Imports System.IO
+Imports DnetC_Ser_Ctrl
+Imports Xunit
+
+''' <summary>003_DnetCSerCtrl: its poll, config schema, fleet totals, settings file and reply readers.</summary>
+<Collection("controller")>
+Public Class SerCtrlTests
+
+    Private Shared Function Poll(client As ServiceClient, Optional workLines As Boolean = False) As FetchOutcome
+        Return DnetcClientFetcher.FetchAsync(client, workLines).GetAwaiter().GetResult()
+    End Function
+
+    ''' <summary>A client folder with a log and buffers, but no client running.</summary>
+    Private Shared Function LayClient() As String
+        Dim client = Path.Combine(NewTempDir(), "client")
+        Directory.CreateDirectory(client)
+        File.WriteAllText(Path.Combine(client, "dnetc.ini"), "[parameters]" & vbLf & "id=me@x.y" & vbLf & "[logging]" & vbLf & "log-file=dnetc.log" & vbLf)
+        File.WriteAllText(Path.Combine(client, "dnetc.log"), Block("Dec 15 10:30:00"))
+        File.WriteAllBytes(Path.Combine(client, "dnetc.exe"), {})
+        WriteBuffer(Path.Combine(client, "buff-in.r72"), 9)
+        WriteBuffer(Path.Combine(client, "buff-out.r72"), 2)
+        Return client
+    End Function
+
+    <Fact>
+    Public Sub PollFillsTheClientFromTheController()
+        Dim client = LayClient()
+        Using c As New Controller("[Setting]" & vbLf & "ClientPath=" & client & vbLf & "ClientExe=dnetc" & vbLf & "FetchLvl=7" & vbLf)
+            Controller.WaitFor(Function() Controller.Send("getdata").Json()("Parsed(1)").ToString() = "9")
+            Dim local As New ServiceClient()
+            Dim outcome = Poll(local, True)
+
+            Assert.True(outcome.Ok, outcome.Failure)
+            Assert.Equal(ServiceResponse.ok, local.Response)
+            Assert.Equal({9, 2}, {local.Data.WusTodo, local.Data.WusDone})
+            Assert.Equal(144L, local.Data.SusTodo)
+            Assert.Equal(2350811431.0, local.Data.LastRateKeysPs)
+            Assert.Equal(7, local.Setting.FetchLevel)
+            Assert.Equal(client, local.DNET_Path)
+            Assert.Equal("me@x.y", local.DNET_Id)
+            Assert.Contains(local.WorkLines, Function(l) l.Contains("Completed RC5-72"))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub NoControllerMeansUnreachableNotAFailure()
+        Dim local As New ServiceClient()
+        Dim outcome = Poll(local)
+        Assert.False(outcome.Ok)
+        Assert.Equal(ServiceResponse.unreachable, local.Response)
+        Assert.Equal(FetchStage.Info, outcome.Stage)
+    End Sub
+
+    <Fact>
+    Public Sub ConfigSchemaReadsTheControllersConfigReply()
+        Dim client = LayClient()
+        Using c As New Controller("[Setting]" & vbLf & "ClientPath=" & client & vbLf & "ClientExe=dnetc" & vbLf)
+            Controller.WaitFor(Function() Controller.Send("getdebug").Json()("DiscoveryFound").ToString() = "True")
+            Dim schema = ClientConfigSchema.Parse(Controller.Send("config").Body)
+
+            Assert.True(schema.Ok, schema.ParseError & schema.ErrorText)
+            Assert.Equal("me@x.y", schema.Find("id", "").Value)
+            Assert.Null(schema.Find("id", "Display"))
+            Assert.Contains(schema.Find("progress", "Display").Choices, Function(ch) ch.Value = "off")
+            Dim blocksize = schema.Find("rc5_blocksize", "")
+            Assert.Equal(128, blocksize.IntValue(0))
+            Assert.True(blocksize.InRange(512))
+            Assert.False(blocksize.InRange(513))
+            Assert.False(schema.Find("id", "").Minimum.HasValue)
+        End Using
+
+        Dim refused = ClientConfigSchema.Parse("{""fields"":[],""Error"":""Client ini not found: ""}")
+        Assert.False(refused.Ok)
+        Assert.Equal("Client ini not found: ", refused.ErrorText)
+        Assert.NotEqual("", ClientConfigSchema.Parse("not json").ParseError)
+    End Sub
+
+    <Fact>
+    Public Sub FleetTotalsAddTheAnsweringClients()
+        Dim a As New ServiceClient With {.DataLoaded = True, .Response = ServiceResponse.ok, .DNET_Version = "2.9"}
+        a.Data.WusTodo = 5 : a.Data.SusTodo = 80 : a.Data.LastRateKeysPs = 4294967296.0 : a.Data.ClientState = 1
+        Dim b As New ServiceClient With {.DataLoaded = True, .Response = ServiceResponse.ok, .DNET_Version = "2.8"}
+        b.Data.WusTodo = 3 : b.Data.SusTodo = 48 : b.Data.LastRateKeysPs = 4294967296.0
+        Dim gone As New ServiceClient With {.Response = ServiceResponse.unreachable}
+
+        Dim totals = FleetTotals.FromClients({a, b, gone})
+
+        Assert.Equal({3, 2}, {totals.Clients, totals.Responding})
+        Assert.Equal(8L, totals.WuTodo)
+        Assert.Equal(64.0, totals.SecondsToComplete)
+        Assert.True(totals.AnyUnreachable)
+        Assert.True(totals.MixedVersions)
+        Assert.Equal(ClientRunState.Paused, totals.WorstState)
+    End Sub
+
+    <Fact>
+    Public Sub CtrlSettingsLoadClampAndSaveThroughTheIniFile()
+        Dim ini = Path.Combine(NewTempDir(), "dnetc_ctrl.ini")
+        File.WriteAllText(ini, "[Setting]" & vbLf & "DataRefresh=5" & vbLf & "FetchLvl=9" & vbLf & "[NetPC]" & vbLf & "MaxNetPc=3" & vbLf &
+                          "Name0=a" & vbLf & "Path0=hosta" & vbLf & "Name1=" & vbLf & "Path1=x" & vbLf & "Name2=c" & vbLf & "Path2=hostc" & vbLf)
+        CtrlSettings.Load(ini)
+        Assert.Equal(30, CtrlSettings.DataRefreshSeconds)
+        Assert.Equal(9, CtrlSettings.FetchLevel)
+        Assert.Equal({"a", "c"}, CtrlSettings.NetPcs.Select(Function(n) n.Name))
+
+        CtrlSettings.NetPcs.RemoveAt(1)
+        CtrlSettings.SaveNetPcs()
+        CtrlSettings.BumpUseCount()
+        CtrlSettings.Load(ini)
+        Assert.Equal({"hosta"}, CtrlSettings.NetPcs.Select(Function(n) n.Host))
+        Assert.Equal(1, CtrlSettings.UseCount)
+        Assert.DoesNotContain("Name2", File.ReadAllText(ini))
+    End Sub
+
+    <Fact>
+    Public Sub ServiceReplyReadsNumbersAndFlagsLeniently()
+        Dim reply As New ServiceReply()
+        reply.Values("n") = "1,234"
+        reply.Values("su") = "12.5 SU"
+        reply.Values("big") = "99999999999"
+        reply.Values("flag") = "on"
+        reply.Values("odd") = "maybe"
+        Assert.Equal(1234L, reply.lValue("n"))
+        Assert.Equal(12, reply.iValue("su"))
+        Assert.Equal(Integer.MaxValue, reply.iValue("big"))
+        Assert.Equal(-1, reply.iValue("missing", -1))
+        Assert.True(reply.bValue("flag"))
+        Assert.True(reply.bValue("odd", True))
+    End Sub
+End Class
