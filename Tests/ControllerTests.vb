@@ -23,7 +23,7 @@ Public Class ControllerTests
             Dim data = Controller.Send("getdata").Json()
             Assert.Equal("0", data("Parsed(29)").ToString())
             Assert.Equal("0", data("MaxTodoSu").ToString())
-            Assert.Equal(11, Controller.Send("getworklines").Json().Count)
+            Assert.Equal(12, Controller.Send("getworklines").Json().Count)
             Assert.Equal("False", Controller.Send("getdebug").Json()("DiscoveryFound").ToString())
             Assert.Equal("False", Controller.Send("getsnapshot").Json()("Succeeded").ToString())
             Assert.Equal(200, Controller.Send("logsnapshot").Status)

@@ -43,6 +43,52 @@ Public Class SerCtrlTests
     End Sub
 
     <Fact>
+    Public Sub WarningsAndABusyParserDoNotFailThePoll()
+        ' A log that never opens keeps the parser busy: getdata answers after its wait, with a warning.
+        Dim client = LayClient()
+        File.Delete(Path.Combine(client, "dnetc.log"))
+        Process.Start("mkfifo", Path.Combine(client, "dnetc.log")).WaitForExit()
+        Using c As New Controller("[Setting]" & vbLf & "ClientPath=" & client & vbLf & "ClientExe=dnetc" & vbLf)
+            Controller.WaitFor(Function() Controller.Send("getdebug").Json()("DiscoveryFound").ToString() = "True")
+            Dim local As New ServiceClient()
+            Dim outcome = Poll(local, True)
+
+            Assert.True(outcome.Ok, outcome.Failure)
+            Assert.True(local.IsLocal)
+            Assert.Equal(10, local.WorkLines.Count)
+            Assert.Contains("Parser still running", Controller.Send("getdata").Body)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub RefusalsShowTheControllersOwnMessage()
+        Dim client = LayClient()
+        Using c As New Controller("[Setting]" & vbLf & "ClientPath=" & client & vbLf & "ClientExe=dnetc" & vbLf)
+            Controller.WaitFor(Function() Controller.Send("getdebug").Json()("DiscoveryFound").ToString() = "True")
+            Dim refused = DnetcServiceClient.SetSettingAsync("", "fetchlvl", 500).GetAwaiter().GetResult()
+            Assert.False(refused.Ok)
+            Assert.Contains("between 3 and 100", refused.Failure)
+
+            Dim save = DnetcServiceClient.SaveConfigAsync("", New Dictionary(Of String, String) From {{"id", "not-an-email"}}).GetAwaiter().GetResult()
+            Assert.NotEqual(TransportStatus.HttpError, save.Transport)
+            Assert.True(ConfigSaveResult.Parse(save.Body).Rejected.ContainsKey("id"))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub MegaFlushDateKeepsDayAndMonthThroughSettings()
+        Using c As New Controller()
+            Controller.Send("setting?s:megaflushdate=05/03/2030")
+            Dim local As New ServiceClient()
+            Assert.True(Poll(local).Ok)
+            Assert.Equal(New Date(2030, 3, 5), local.Setting.MegaFlushdate)
+
+            Assert.True(DnetcServiceClient.SetSettingAsync("", "megaflushdate", local.Setting.MegaFlushdate).GetAwaiter().GetResult().Ok)
+            Assert.Equal("05/03/2030", Controller.Send("setting?g:megaflushdate").Json()("MegaFlushdate").ToString())
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub NoControllerMeansUnreachableNotAFailure()
         Dim local As New ServiceClient()
         Dim outcome = Poll(local)

@@ -22,8 +22,9 @@ Public NotInheritable Class QueryCommands
     End Get
   End Property
 
-  '#How long the reporting calls wait for the parser to complete when they are asked for data just read
-  Private Shared ReadOnly ParserWait As TimeSpan = TimeSpan.FromSeconds(20)
+  '#How long the reporting calls wait for the parser to complete when they are asked for data just read;
+  ' shorter than the 15 s a GUI waits for a reply, so stale data arrives before it gives up
+  Private Shared ReadOnly ParserWait As TimeSpan = TimeSpan.FromSeconds(10)
 
   ''' <summary>__init__</summary>
   Public Sub New(context As IControllerContext)
@@ -34,7 +35,7 @@ Public NotInheritable Class QueryCommands
   Public Sub ReturnData(ctx As RequestContext)
     Log.Write(ctx.ClientIp & " :: Return data")
 
-    '#wait up to 20 secs for the parser to idle, if it does not the data may be stale
+    '#wait up to 10 secs for the parser to idle, if it does not the data may be stale
     Dim parserCompletedInTime As Boolean = _context.WaitForParserIdle(ParserWait)
     Try
       Dim containsNothing As Boolean = False
@@ -69,7 +70,9 @@ Public NotInheritable Class QueryCommands
         message = "Parser still running, data may be stale"
       End If
 
-      json("Error") = message
+      ' A warning, not an error: the data is still delivered.
+      json("Warning") = message
+      json("Error") = ""
 
       ctx.SendObject(json)
 
@@ -95,7 +98,8 @@ Public NotInheritable Class QueryCommands
         End If
         json($"Workline({ i.ToString(CultureInfo.InvariantCulture)})") = WorkLines(i)
       Next
-      json("Error") = If(containsNothing, "Partial Data", "")
+      json("Warning") = If(containsNothing, "Partial Data", "")
+      json("Error") = ""
 
       ctx.SendObject(json)
 

@@ -53,8 +53,9 @@ Public NotInheritable Class SettingDefinition
 
             Case ValueKind.DateValue
                 Dim parsedDate As Date
-                ' Read and written as day/month/year whatever the culture, e.g. "23/12/2099".
-                If Not Date.TryParseExact(If(value, String.Empty).Trim(), "d/M/yyyy", CultureInfo.InvariantCulture, DateTimeStyles.None, parsedDate) Then
+                ' Read as day/month/year (or year-month-day) whatever the culture, and written as
+                ' day/month/year, e.g. "23/12/2099".
+                If Not Date.TryParseExact(If(value, String.Empty).Trim(), {"d/M/yyyy", "yyyy-MM-dd"}, CultureInfo.InvariantCulture, DateTimeStyles.None, parsedDate) Then
                     Return Label & ": Your date isn't parsed as a date try day/month/year (dd/mm/yyyy i.e. 23/12/2099)"
                 End If
 

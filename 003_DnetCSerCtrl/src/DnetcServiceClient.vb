@@ -190,8 +190,9 @@ Public NotInheritable Class DnetcServiceClient
                         oReply.HttpStatus = CInt(oResponse.StatusCode)
                         oReply.Body = Await oResponse.Content.ReadAsStringAsync().ConfigureAwait(False)
 
-                        If Not oResponse.IsSuccessStatusCode Then
-                            '- any non-success status is a malfunction.
+                        If Not oResponse.IsSuccessStatusCode AndAlso Not oReply.Body.TrimStart().StartsWith("{") Then
+                            '- any non-success status is a malfunction, unless the node's own
+                            '  JSON answer (with its Error) says why; that is read as any reply.
                             oReply.Transport = TransportStatus.HttpError
                             Return oReply
                         End If

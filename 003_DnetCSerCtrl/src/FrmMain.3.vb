@@ -331,10 +331,10 @@ End Class
         End Property
 
         ''' <summary>True for the service running on this very PC ("This PC");
-        ''' the comparison also accepts localhost.</summary>
+        ''' the comparison also accepts localhost and the blank IP, which is sent to 127.0.0.1.</summary>
         Public ReadOnly Property IsLocal As Boolean
             Get
-                Return String.Equals(IP, "127.0.0.1", StringComparison.Ordinal) OrElse String.Equals(IP, "localhost", StringComparison.OrdinalIgnoreCase)
+                Return String.IsNullOrWhiteSpace(IP) OrElse String.Equals(IP, "127.0.0.1", StringComparison.Ordinal) OrElse String.Equals(IP, "localhost", StringComparison.OrdinalIgnoreCase)
             End Get
         End Property
 

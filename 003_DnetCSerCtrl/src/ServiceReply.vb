@@ -131,7 +131,10 @@ Public NotInheritable Class ServiceReply
         Dim sValue As String = Me.sValue(sName, "").Trim()
         If sValue.Length > 0 Then
             Dim dtParsed As Date
-            ' Invariant culture is tried first, then the current culture.
+            ' The node's own day/month/year form first, then the invariant culture, then the current one.
+            If Date.TryParseExact(sValue, "dd/MM/yyyy", Globalization.CultureInfo.InvariantCulture, Globalization.DateTimeStyles.None, dtParsed) Then
+                Return dtParsed
+            End If
             If Date.TryParse(sValue, Globalization.CultureInfo.InvariantCulture, Globalization.DateTimeStyles.None, dtParsed) Then
                 Return dtParsed
             End If
