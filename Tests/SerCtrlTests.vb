@@ -122,6 +122,15 @@ Public Class SerCtrlTests
     End Sub
 
     <Fact>
+    Public Sub ProjectChosenInTheMainWindowIsSentToTheController()
+        Using c As New Controller(), form As New FrmMain()
+            form.CbProject.SelectedIndex = 1
+            Controller.WaitFor(Function() File.Exists(c.IniPath) AndAlso File.ReadAllText(c.IniPath).Contains("Project=ogr-ng"))
+            Assert.Equal("ogr-ng", Controller.Send("setting?g:project").Json()("Project").ToString())
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub FleetTotalsAddTheAnsweringClients()
         Dim a As New ServiceClient With {.DataLoaded = True, .Response = ServiceResponse.ok, .DNET_Version = "2.9"}
         a.Data.WusTodo = 5 : a.Data.SusTodo = 80 : a.Data.LastRateKeysPs = 4294967296.0 : a.Data.ClientState = 1

@@ -204,6 +204,7 @@ Partial Public Class FrmMain
             ' Totals are built only from a complete, uncancelled round.
             _totals = FleetTotals.FromClients(clients)
             RenderFleet(_totals)
+            WriteHtmlIfWanted()
 
         Catch ex As OperationCanceledException
         Finally

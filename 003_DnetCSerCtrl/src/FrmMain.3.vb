@@ -92,6 +92,8 @@ Partial Public Class FrmMain
         CtrlSettings.BumpUseCount()
         DnetcServiceClient.ShutDown()
         CtrlIcons.ReleaseAll()
+        ' Taken out of the tray here: left to the finalizer, Mono removes it after the display is gone and the exit crashes.
+        TrayIcon1.Visible = False
     End Sub
 
 

@@ -314,6 +314,60 @@ Partial Public Class FrmMain
         FrmMegaFlush.Dispose()
     End Sub
 
+    Private Sub SysMnuReset_Click(sender As Object, e As EventArgs) Handles sysMnuReset.Click
+        RunCommand("resetpeaks", "Reset peaks")
+    End Sub
+
+    Private Sub CbProject_SelectedIndexChanged(sender As Object, e As EventArgs) Handles CbProject.SelectedIndexChanged
+        ' The item text is the service's project value: rc5-72, ogr-ng or auto.
+        RunCommand("setting s:project=" & CbProject.Text, "Project")
+    End Sub
+
+    Private Sub MnuCtrlRefresh_Click(sender As Object, e As EventArgs) Handles mnuCtrlRefresh.Click
+        RefreshData()
+    End Sub
+
+    Private Sub MnuCtrlExit_Click(sender As Object, e As EventArgs) Handles mnuCtrlExit.Click, sysMnuExit.Click
+        ' Closing the main form runs FrmMain_FormClosing and then ends the program.
+        Close()
+    End Sub
+
+    Private Sub MnuNetPC_Click(sender As Object, e As EventArgs) Handles mnuNetPC.Click
+        _fleetView = False
+        mnuNetPC.Checked = True
+        mnuNetPCAll.Checked = False
+        RenderSingleClient()
+        RefreshData()
+    End Sub
+
+    Private Sub MnuNetPCAll_Click(sender As Object, e As EventArgs) Handles mnuNetPCAll.Click
+        _fleetView = True
+        _frameCaption = "All PCs"
+        mnuNetPCAll.Checked = True
+        mnuNetPC.Checked = False
+        UpdateServiceMenu()
+        RefreshData()
+    End Sub
+
+    'edits the NetPC list, one "name=host" a line
+    Private Sub MnuNetworkConfig_Click(sender As Object, e As EventArgs) Handles mnuNetworkConfig.Click
+        Using oDlg As New Form With {.Text = "Network PCs (name=host a line)", .Size = New Size(400, 300), .StartPosition = FormStartPosition.CenterParent}
+            Dim txtList As New TextBox With {.Multiline = True, .AcceptsReturn = True, .ScrollBars = ScrollBars.Vertical, .Dock = DockStyle.Fill,
+                .Text = String.Join(Environment.NewLine, NetPcs.Select(Function(oPc) oPc.Name & "=" & oPc.Host))}
+            Dim cmdCancel As New Button With {.Text = "Cancel", .DialogResult = DialogResult.Cancel, .Dock = DockStyle.Bottom}
+            oDlg.Controls.AddRange({txtList, New Button With {.Text = "OK", .DialogResult = DialogResult.OK, .Dock = DockStyle.Bottom}, cmdCancel})
+            oDlg.CancelButton = cmdCancel
+            If oDlg.ShowDialog(Me) <> DialogResult.OK Then Exit Sub
+            ' Lines without a name or a host are dropped, as LoadNetPcs drops them.
+            NetPcs.Clear()
+            For Each sLine As String In txtList.Lines
+                Dim sParts() As String = sLine.Split({"="c}, 2)
+                If sParts.Length = 2 AndAlso sParts(0).Trim.Length > 0 AndAlso sParts(1).Trim.Length > 0 Then NetPcs.Add(New NetPcEntry(sParts(0).Trim, sParts(1).Trim))
+            Next
+            SaveNetPcs()
+        End Using
+    End Sub
+
     Private Sub UpdateServiceMenu()
         ' In fleet view the service menu stays disabled, because its commands target only
         ' CurrentClient.
