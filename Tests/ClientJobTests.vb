@@ -20,9 +20,7 @@ Public Class ClientJobTests
 
     ''' <summary>A controller pointed at the client folder, with extra [Setting] lines.</summary>
     Private Function StartController(Optional settings As String = "") As Controller
-        Dim c As New Controller("[Setting]" & vbLf & "ClientPath=" & _client & vbLf & "ClientExe=dnetc" & vbLf & "FetchLvl=3" & vbLf & "LowBuffer=0" & vbLf & "SitePing=127.0.0.1" & vbLf & settings)
-        Controller.WaitFor(Function() Controller.Send("getdebug").Json()("DiscoveryFound").ToString() = "True")
-        Return c
+        Return Controller.ForClient(_client, "FetchLvl=3" & vbLf & "LowBuffer=0" & vbLf & "SitePing=127.0.0.1" & vbLf & settings)
     End Function
 
     Private Function Data(index As Integer) As String

@@ -29,6 +29,18 @@ Public NotInheritable Class Controller
         Loop
     End Sub
 
+    ''' <summary>A controller pointed at the client (dnetc) in a folder, once it has found it there.</summary>
+    Public Shared Function ForClient(clientPath As String, Optional settings As String = "") As Controller
+        Dim c As New Controller("[Setting]" & vbLf & "ClientPath=" & clientPath & vbLf & "ClientExe=dnetc" & vbLf & settings)
+        Try
+            WaitFor(Function() Send("getdebug").Json()("DiscoveryFound").ToString() = "True")
+        Catch
+            c.Dispose()
+            Throw
+        End Try
+        Return c
+    End Function
+
     ''' <summary>Waits (30 s by default) for a condition the controller reaches by itself.</summary>
     Public Shared Sub WaitFor(condition As Func(Of Boolean), Optional seconds As Integer = 30)
         Dim deadline = DateTime.UtcNow.AddSeconds(seconds)

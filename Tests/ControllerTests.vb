@@ -97,13 +97,8 @@ Public Class ControllerTests
 
     <Fact>
     Public Sub ConfigPanelReadsAndValidatesTheClientIni()
-        Dim client = Path.Combine(NewTempDir(), "client")
-        Directory.CreateDirectory(client)
-        File.WriteAllText(Path.Combine(client, "dnetc.ini"), "[parameters]" & vbLf & "id=old@x.y" & vbLf & "[logging]" & vbLf & "log-file=dnetc.log" & vbLf)
-        File.WriteAllText(Path.Combine(client, "dnetc.log"), "")
-        File.WriteAllBytes(Path.Combine(client, "dnetc.exe"), {})
-        Using c As New Controller("[Setting]" & vbLf & "ClientPath=" & client & vbLf & "ClientExe=dnetc" & vbLf)
-            Controller.WaitFor(Function() Controller.Send("getdebug").Json()("DiscoveryFound").ToString() = "True")
+        Dim client = MakeClient(NewTempDir(), "client", "", iniExtra:="[parameters]" & vbLf & "id=old@x.y" & vbLf & "[logging]" & vbLf & "log-file=dnetc.log" & vbLf)
+        Using c = Controller.ForClient(client)
             Dim panel = Controller.Send("config").Json()
             Assert.Contains(panel("fields"), Function(f) f("Name").ToString() = "id" AndAlso f("value").ToString() = "old@x.y")
 

@@ -12,11 +12,7 @@ Public Class SerCtrlTests
 
     ''' <summary>A client folder with a log and buffers, but no client running.</summary>
     Private Shared Function LayClient() As String
-        Dim client = Path.Combine(NewTempDir(), "client")
-        Directory.CreateDirectory(client)
-        File.WriteAllText(Path.Combine(client, "dnetc.ini"), "[parameters]" & vbLf & "id=me@x.y" & vbLf & "[logging]" & vbLf & "log-file=dnetc.log" & vbLf)
-        File.WriteAllText(Path.Combine(client, "dnetc.log"), Block("Dec 15 10:30:00"))
-        File.WriteAllBytes(Path.Combine(client, "dnetc.exe"), {})
+        Dim client = MakeClient(NewTempDir(), "client", Block("Dec 15 10:30:00"), iniExtra:="[parameters]" & vbLf & "id=me@x.y" & vbLf & "[logging]" & vbLf & "log-file=dnetc.log" & vbLf)
         WriteBuffer(Path.Combine(client, "buff-in.r72"), 9)
         WriteBuffer(Path.Combine(client, "buff-out.r72"), 2)
         Return client
@@ -25,7 +21,7 @@ Public Class SerCtrlTests
     <Fact>
     Public Sub PollFillsTheClientFromTheController()
         Dim client = LayClient()
-        Using c As New Controller("[Setting]" & vbLf & "ClientPath=" & client & vbLf & "ClientExe=dnetc" & vbLf & "FetchLvl=7" & vbLf)
+        Using c = Controller.ForClient(client, "FetchLvl=7" & vbLf)
             Controller.WaitFor(Function() Controller.Send("getdata").Json()("Parsed(1)").ToString() = "9")
             Dim local As New ServiceClient()
             Dim outcome = Poll(local, True)
@@ -48,8 +44,7 @@ Public Class SerCtrlTests
         Dim client = LayClient()
         File.Delete(Path.Combine(client, "dnetc.log"))
         Process.Start("mkfifo", Path.Combine(client, "dnetc.log")).WaitForExit()
-        Using c As New Controller("[Setting]" & vbLf & "ClientPath=" & client & vbLf & "ClientExe=dnetc" & vbLf)
-            Controller.WaitFor(Function() Controller.Send("getdebug").Json()("DiscoveryFound").ToString() = "True")
+        Using c = Controller.ForClient(client)
             Dim local As New ServiceClient()
             Dim outcome = Poll(local, True)
 
@@ -63,8 +58,7 @@ Public Class SerCtrlTests
     <Fact>
     Public Sub RefusalsShowTheControllersOwnMessage()
         Dim client = LayClient()
-        Using c As New Controller("[Setting]" & vbLf & "ClientPath=" & client & vbLf & "ClientExe=dnetc" & vbLf)
-            Controller.WaitFor(Function() Controller.Send("getdebug").Json()("DiscoveryFound").ToString() = "True")
+        Using c = Controller.ForClient(client)
             Dim refused = DnetcServiceClient.SetSettingAsync("", "fetchlvl", 500).GetAwaiter().GetResult()
             Assert.False(refused.Ok)
             Assert.Contains("between 3 and 100", refused.Failure)
@@ -100,8 +94,7 @@ Public Class SerCtrlTests
     <Fact>
     Public Sub ConfigSchemaReadsTheControllersConfigReply()
         Dim client = LayClient()
-        Using c As New Controller("[Setting]" & vbLf & "ClientPath=" & client & vbLf & "ClientExe=dnetc" & vbLf)
-            Controller.WaitFor(Function() Controller.Send("getdebug").Json()("DiscoveryFound").ToString() = "True")
+        Using c = Controller.ForClient(client)
             Dim schema = ClientConfigSchema.Parse(Controller.Send("config").Body)
 
             Assert.True(schema.Ok, schema.ParseError & schema.ErrorText)

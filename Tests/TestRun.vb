@@ -45,11 +45,11 @@ Public Module TestRun
         Return p
     End Function
 
-    ''' <summary>Lays a client folder: its dnetc.ini with buffer names, its log and an empty dnetc.exe.</summary>
-    Public Function MakeClient(root As String, name As String, log As String, Optional bufferIn As String = "buff-in", Optional bufferOut As String = "buff-out") As String
+    ''' <summary>Lays a client folder: its dnetc.ini with buffer names (and iniExtra), its log and an empty dnetc.exe.</summary>
+    Public Function MakeClient(root As String, name As String, log As String, Optional bufferIn As String = "buff-in", Optional bufferOut As String = "buff-out", Optional iniExtra As String = "") As String
         Dim dir = Path.Combine(root, name)
         Directory.CreateDirectory(dir)
-        File.WriteAllText(Path.Combine(dir, "dnetc.ini"), "[buffers]" & vbLf & "buffer-file-basename=" & bufferIn & vbLf & "output-file-basename=" & bufferOut & vbLf)
+        File.WriteAllText(Path.Combine(dir, "dnetc.ini"), "[buffers]" & vbLf & "buffer-file-basename=" & bufferIn & vbLf & "output-file-basename=" & bufferOut & vbLf & iniExtra)
         File.WriteAllText(Path.Combine(dir, "dnetc.log"), log)
         File.WriteAllBytes(Path.Combine(dir, "dnetc.exe"), {})
         Return dir
