@@ -163,6 +163,17 @@ Public Class ClientJobTests
     End Sub
 
     <Fact>
+    Public Sub LowBufferPauseUnderTheFetchLevelEndsInAFetch()
+        WriteBuffer(Path.Combine(_client, "buff-in.r72"), 5)
+        Using c = Controller.ForClient(_client, "FetchLvl=3" & vbLf & "SitePing=127.0.0.1" & vbLf)
+            StartClient()
+            ' Held at 4 packets, low enough for the low-buffer pause but above the fetch level.
+            Controller.Send("pause")
+            Controller.WaitFor(Function() Log().Contains("Retrieved"))
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub RotatedLogIsFoundByItsPrefix()
         File.WriteAllText(Path.Combine(_client, "dnetc20261215.log"), "")
         File.SetLastWriteTimeUtc(Path.Combine(_client, "dnetc20261215.log"), DateTime.UtcNow.AddDays(-1))

@@ -88,6 +88,7 @@ Public Class ControllerTests
             Dim page = Controller.Send("html")
             Assert.Equal(200, page.Status)
             Assert.Contains("setInterval(refreshData, 6000)", page.Body)
+            Assert.Contains("Auto-refreshes every 6 seconds", page.Body)
             Dim poll = Controller.Send("html?data")
             Assert.Equal(200, poll.Status)
             Assert.NotNull(poll.Json()("info"))

@@ -401,14 +401,15 @@ Public NotInheritable Class AutomationRules
     ' Fetch
     '
     ''' <summary>
-    ''' When the buffer-in count is at or below the fetch level, fetches work (or updates) if no fetch
-    ''' is running and the internet is reachable; otherwise the client is paused for lack of internet.
+    ''' When the buffer-in count is at or below the fetch level, or low enough for the low-buffer
+    ''' pause, fetches work (or updates) if no fetch is running and the internet is reachable;
+    ''' otherwise the client is paused for lack of internet.
     ''' </summary>
     ''' <param name="sPingUrl">Url used to test the internet connection.</param>
     Private Sub HandleFetch(sPingUrl As String)
         Try
             If _driverCrash Then Exit Sub
-            If ParsedLong(1) > _context.Settings.ReadNumber("fetchlvl") Then Exit Sub
+            If ParsedLong(1) > Math.Max(_context.Settings.ReadNumber("fetchlvl"), LowBufferPackets) Then Exit Sub
             ' The update launched below counts as a fetch too.
             If _context.Processes.HasStatus(DNetcStatus.fetch) OrElse _context.Processes.HasStatus(DNetcStatus.update) Then Exit Sub
 

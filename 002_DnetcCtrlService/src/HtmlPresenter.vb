@@ -205,7 +205,7 @@ Public NotInheritable Class HtmlPresenter
         base.AppendLine("<body>")
         base.AppendLine("    <div class='container'>")
         base.AppendLine("        <h1>Example-Host :: DnetC Ctrl Service</h1>")
-        base.AppendLine($"        <div class='refresh-info'>Auto-refreshes every {ClientTimeoutSeconds.ToString(Globalization.CultureInfo.InvariantCulture)} seconds | <a href='javascript:void(0)' onclick='refreshData()' style='color: #4fc3f7;'>Refresh Now</a> <span id='status'></span></div>")
+        base.AppendLine($"        <div class='refresh-info'>Auto-refreshes every {(ClientTimeoutSeconds + 1).ToString(Globalization.CultureInfo.InvariantCulture)} seconds | <a href='javascript:void(0)' onclick='refreshData()' style='color: #4fc3f7;'>Refresh Now</a> <span id='status'></span></div>")
 
         ' Each pair is a JSON key and its heading. The key plus "Body" gives the tbody id that
         ' the script fills.
