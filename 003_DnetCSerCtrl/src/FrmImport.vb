@@ -24,7 +24,7 @@ Public Class FrmImport
             If oReply.Ok Then oReply = Await DnetcServiceClient.SetSettingAsync("127.0.0.1", "clientexe", Path.GetFileNameWithoutExtension(sExe))
             If IsDisposed Then Exit Sub
             If oReply.Ok Then
-                lblResult.Text = "The local controller now uses " & sExe
+                lblResult.Text = "Saved: the local controller takes " & sExe & " when it starts again or its current client is gone"
                 FrmMain.RefreshData()
             Else
                 FrmMain.Logging.WriteLine("FrmImport: " & oReply.Failure)

@@ -82,7 +82,10 @@ Partial Public Class FrmMain
 
     Private Sub FrmMain_Load(sender As Object, e As EventArgs) Handles MyBase.Load
         CtrlSettings.Load(IO.Path.Combine(Application.StartupPath, "dnetc_ctrl.ini"))
-        RefreshData()
+        ' A use count above 0 means a close has saved the position; before that the designer's stays.
+        If CtrlSettings.UseCount > 0 Then Location = New Point(CtrlSettings.PosX, CtrlSettings.PosY)
+        If CtrlSettings.StartMinimised Then WindowState = FormWindowState.Minimized
+        If CtrlSettings.RefreshAllPcs Then MnuNetPCAll_Click(Me, EventArgs.Empty) Else RefreshData()
         tmrSerCtrl.Enabled = True
     End Sub
 

@@ -19,7 +19,7 @@ Partial Public Class FrmMain
     Private _lastSummaryWus As Long
     Private _lastTodoWus As Long
     Private _suSinceBalloon As Long
-    Private _doneList As String
+    Private _doneList As String = ""
     Private _taskbarState As TaskbarState
     Private _taskbarValue As Integer
 
