@@ -99,7 +99,8 @@ Public Class Dnetc2HtmlTests
     Public Sub ParserReadsTheLastWholeBlockAndTheClientLines()
         ' The newest block is cut short: the one before it is read.
         Dim cut = String.Join(vbLf, Block("Dec 15 11:00:00", todo:=1).Split(CChar(vbLf)).Take(5)) & vbLf
-        MakeClient(_root, "alpha", Header("Dec 15 10:00:00") & Block("Dec 15 10:30:00", todo:=7, done:=3) & cut)
+        ' A line the parser can't read is skipped, not the end of the parse.
+        MakeClient(_root, "alpha", "[Dec 15 09:59:00 UTC] Automatic processor type: Intel Xeon E5-2680" & vbLf & Header("Dec 15 10:00:00") & Block("Dec 15 10:30:00", todo:=7, done:=3) & cut)
         WriteCtrlIni("", "alpha")
 
         RunProgram("DNETC_2_html.exe", "-s:" & _root)
@@ -111,6 +112,27 @@ Public Class Dnetc2HtmlTests
         Assert.Equal("GO 2-pipe d", info(13))
         Assert.Equal("2", info(16))
         Assert.Equal("Dec 15 11:00:00 UTC", info(10))
+    End Sub
+
+    <Fact>
+    Public Sub ParserGivesUpAtOnceWithoutAWholeBlock()
+        Dim cut = String.Join(vbLf, Block("Dec 15 10:30:00").Split(CChar(vbLf)).Take(5)) & vbLf
+        MakeClient(_root, "alpha", Header("Dec 15 10:00:00") & cut)
+        WriteCtrlIni("", "alpha")
+
+        RunProgram("DNETC_2_html.exe", "-s:" & _root, 30000)
+
+        Assert.Equal("AMD Ryzen 7 5800X", SavedInfo(0)(7))
+    End Sub
+
+    <Fact>
+    Public Sub CleanupRewritesTheLogAndReturns()
+        Dim dir = MakeClient(_root, "alpha", Header("Dec 15 10:00:00") & "[Dec 15 10:01:00 UTC] Connected to keyserver." & vbLf & Block("Dec 15 10:30:00"))
+
+        Dim parse = Threading.Tasks.Task.Run(Sub() dnetc_2_html.modLogParser.DnetLogParser(dir, "dnetc.log", "dnetc", dnetc_2_html.CrunchType.rc5_72))
+
+        Assert.True(parse.Wait(20000))
+        Assert.DoesNotContain("Connected", File.ReadAllText(Path.Combine(dir, "dnetc.log")))
     End Sub
 
     <Fact>
@@ -143,6 +165,11 @@ Public Class Dnetc2HtmlTests
 
         Assert.Equal("1", info(21))
         Assert.Equal("1234", info(22))
+    End Sub
+
+    <Fact>
+    Public Sub LanPathGivesTheHostName()
+        Assert.Equal("server", dnetc_2_html.modLogParser.DNet_Path_LAN("\\server\dnetc"))
     End Sub
 
     <Fact>

@@ -146,12 +146,14 @@ Module modLogParser
 		Parsed(28) = FileVersionInfo.GetVersionInfo(Path.Combine(DNETC_Pathname, Dnet_Exe_Name & ".exe")).FileVersion
 		WhereToStartParsing = -1
 
-		' The day reset of the fetch/flush totals (t2) finishes before the loop below adds to them.
+		' The project search (t) and the day reset of the fetch/flush totals (t2) finish before the
+		' loop below reads the project and adds to the totals.
 		If ProjectType = " " Then
 			Dim t As New Thread(Sub() Stage1ProjectType(CruncherType)) With {
 			   .IsBackground = True
 		}
 			t.Start()
+			t.Join()
 		End If
 
 		Dim t2 As New Thread(AddressOf Stage1LastWuCrunched) With {
@@ -159,12 +161,12 @@ Module modLogParser
 		}
 		t2.Start()
 		t2.Join()
-		Try
-			'starting stage 2
-			'filling in the blanks and gather other data
-			'also searching for a suitable startingpoint for the reports
-			Dim x As Integer
-			For i As Integer = 0 To LogFileContents.Length - 1
+		'starting stage 2
+		'filling in the blanks and gather other data
+		'also searching for a suitable startingpoint for the reports
+		Dim x As Integer
+		For i As Integer = 0 To LogFileContents.Length - 1
+			Try
 				' Lines of 10 characters or fewer never reach Stage1Add, so they cannot change the
 				' client state or the start point. This includes the lines Cleanup_Log_File
 				' blanked.
@@ -188,8 +190,8 @@ Module modLogParser
 						x = LogFileContents(i).IndexOf("(") + 1
 						Parsed(13) = LogFileContents(i).Substring(x, LogFileContents(i).IndexOf(")") - x)
 						' Only the single character after the first '#' is read as the core ID. A
-						' line without a '#' throws, and the outer catch then ends the whole
-						' parse.
+						' line without a '#' throws, and the catch below skips the rest of that
+						' line.
 						CoreId = Convert.ToInt16(LogFileContents(i).Substring(LogFileContents(i).IndexOf("#") + 1, 1))
 						Stage1Add(i)
 					ElseIf LogFileContents(i).Contains("Sent") AndAlso LogFileContents(i).Contains(ProjectType) AndAlso LogFileContents(i).Contains("packets") Then
@@ -223,11 +225,10 @@ Module modLogParser
 						Stage1Add(i)
 					End If
 				End If
-			Next
-
-		Catch ex As Exception
-			Exit Sub
-		End Try
+			Catch ex As Exception
+				' A line that can't be read is skipped; the rest of the log is still parsed.
+			End Try
+		Next
 
 		If ProjectType = " " Then
 			If CruncherType = CrunchType.rc5_72 Then
@@ -328,10 +329,11 @@ Module modLogParser
 
 			''start checking for a suitabele match with the regexpatern
 			Do Until Checklines(BufferIn, BufferOut) = True
+				temp = WhereToStartParsing
 				NewStart()
-				If (DateTime.UtcNow - Stopwatch).TotalMinutes > 1 Then
+				If temp = WhereToStartParsing OrElse (DateTime.UtcNow - Stopwatch).TotalMinutes > 1 Then
 					'there is a time of 60 seconds to find a suitable wu
-					'if this time is exceded then the app is probaly offline
+					'if this time is exceded, or no earlier start is left, then the app is probaly offline
 					' or something else went wrong (critical) then do nuthing
 					ReturnValue = False
 					Exit Function
@@ -753,7 +755,7 @@ Module modLogParser
 				End Using
 				' The result is discarded. The caller keeps the blanked array, not what was
 				' written to disk.
-				GetLogFileContents(LogPath)
+				GetLogFileContents(Path.GetDirectoryName(LogPath))
 			End If
 		Catch
 		End Try
@@ -769,7 +771,7 @@ Module modLogParser
 			End If
 			For n As Integer = 3 To Path.Length - 1
 				If Path.Substring(n, 1) = "\" Then
-					Return Path.Substring(3, n - 3)
+					Return Path.Substring(2, n - 2)
 				End If
 			Next n
 		Catch

@@ -45,9 +45,10 @@ Module modMain
             End Try
         End If
 
-        ' This opens in append mode. After SetOut, every Console.WriteLine goes to this log file
-        ' instead of the screen.
-        Using sr As New StreamWriter(Path.Combine(StartupPath, "logs/dnetc_2_html_console.log"), True)
+        ' This opens in append mode, shared, so a second copy can open it too and reach the
+        ' running-instance check below. After SetOut, every Console.WriteLine goes to this log
+        ' file instead of the screen.
+        Using sr As New StreamWriter(New FileStream(Path.Combine(StartupPath, "logs/dnetc_2_html_console.log"), FileMode.Append, FileAccess.Write, FileShare.ReadWrite))
             Console.SetOut(sr)
 
             ' Without this if, the service would crach because the program could run
