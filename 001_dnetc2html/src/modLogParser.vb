@@ -633,9 +633,10 @@ Module modLogParser
 			Try
 				' Read log file into memory
 				Return File.ReadAllLines(Path.Combine(DNETC_Path, LogFile))
-			Catch ex As IOException
-				' An IOException is retried every 50 ms for up to five minutes. Any other error
-				' returns an empty array at once, which the caller treats as unreadable.
+			Catch ex As IOException When Not (TypeOf ex Is FileNotFoundException OrElse TypeOf ex Is DirectoryNotFoundException)
+				' An IOException is retried every 50 ms for up to five minutes. Any other error,
+				' a missing file or folder too, returns an empty array at once, which the caller
+				' treats as unreadable.
 				Thread.Sleep(50)
 				If DateDiff(DateInterval.Minute, startTime, Now) >= 5 Then
 					Exit Do
@@ -828,10 +829,10 @@ Module modLogParser
 		Try
 			' For example, "0.05:12:30.00" loses ".00" and then the leading "0.", which gives
 			' "05:12:30".
-			If Right(ToParse, 3) = ".00" Then
-				Parse_TimeString = ToParse.Substring(0, ToParse.Length - 3)
-			ElseIf Right(ToParse, 2) = ".0" Then
-				Parse_TimeString = ToParse.Substring(0, ToParse.Length - 2)
+			If Right(Parse_TimeString, 3) = ".00" Then
+				Parse_TimeString = Parse_TimeString.Substring(0, Parse_TimeString.Length - 3)
+			ElseIf Right(Parse_TimeString, 2) = ".0" Then
+				Parse_TimeString = Parse_TimeString.Substring(0, Parse_TimeString.Length - 2)
 			End If
 
 			If Left(Parse_TimeString, 2) = "0." Then
