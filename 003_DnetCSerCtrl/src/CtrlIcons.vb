@@ -37,18 +37,20 @@ Public NotInheritable Class CtrlIcons
 
             Try
                 '── create the Bitmap that the caller provides
-                Dim oBmp As Bitmap = oBitmapFactory.Invoke()
-                ' Nothing and failures are not cached, so the factory is tried again next time.
-                If oBmp Is Nothing Then Return Nothing
+                ' The icon holds its own copy, so the bitmap is disposed once converted.
+                Using oBmp As Bitmap = oBitmapFactory.Invoke()
+                    ' Nothing and failures are not cached, so the factory is tried again next time.
+                    If oBmp Is Nothing Then Return Nothing
 
-                '── convert to an HICON and wrap it
-                Dim hIcon As IntPtr = oBmp.GetHicon()
-                Dim oNewIcon As Icon = Icon.FromHandle(hIcon)
+                    '── convert to an HICON and wrap it
+                    Dim hIcon As IntPtr = oBmp.GetHicon()
+                    Dim oNewIcon As Icon = Icon.FromHandle(hIcon)
 
-                '── store for later cleanup
-                _handles.Add(hIcon)
-                _cache(sKey) = oNewIcon
-                Return oNewIcon
+                    '── store for later cleanup
+                    _handles.Add(hIcon)
+                    _cache(sKey) = oNewIcon
+                    Return oNewIcon
+                End Using
             Catch ex As Exception
                 Return Nothing
             End Try

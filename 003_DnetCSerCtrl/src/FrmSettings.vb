@@ -344,9 +344,10 @@ Public Class FrmSettings
             Exit Sub
         End If
         Try
-            'a path never holds quotes, so they are stripped to keep the argument in one piece
+            'a path never holds quotes, so they are stripped to keep the argument in one piece, and
+            'trailing backslashes are doubled so they do not escape the closing quote
             Dim psi As New ProcessStartInfo(exe,
-                "-o:""" & txtHtmlDir.Text.Replace("""", "") & """ -s:""" & Application.StartupPath & """") With {
+                "-o:""" & System.Text.RegularExpressions.Regex.Replace(txtHtmlDir.Text.Replace("""", ""), "\\+$", "$0$0") & """ -s:""" & Application.StartupPath & """") With {
                 .WorkingDirectory = Application.StartupPath,
                 .UseShellExecute = False
             }
