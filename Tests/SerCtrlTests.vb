@@ -123,6 +123,80 @@ Public Class SerCtrlTests
         End Using
     End Sub
 
+    Private Shared Function CallPrivate(target As Object, name As String, args As Object()) As Object
+        Return target.GetType().GetMethod(name, Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(target, args)
+    End Function
+
+    Private Shared Sub SetPrivate(target As Object, name As String, value As Object)
+        target.GetType().GetField(name, Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).SetValue(target, value)
+    End Sub
+
+    <Fact>
+    Public Sub BalloonCountsEachWuOnceAndAFleetEtaPastTheLargestLongShows()
+        Using form As New FrmMain()
+            CtrlSettings.ShowBalloon = True : CtrlSettings.BalloonEveryWus = 2
+            Dim data = ModServiceFunctions.CurrentClient.Data
+            ' Summary WUs, to-do WUs, last WU: the third refresh only fetched.
+            For Each refresh In {(10, 5, "A"), (11, 5, "B"), (11, 9, "B"), (12, 9, "C")}
+                data.WusSummary = refresh.Item1 : data.WusTodo = refresh.Item2 : data.WuInfoLast = refresh.Item3 : data.SusLastWuDone = 16
+                CallPrivate(form, "HandleBalloon", {})
+            Next
+            CtrlSettings.ShowBalloon = False
+            Assert.StartsWith("Completed B, C (32 SU's)", form.TrayIcon1.BalloonTipText)
+
+            Dim slow As New ServiceClient With {.DataLoaded = True, .Response = ServiceResponse.ok}
+            slow.Data.SusTodo = 80 : slow.Data.LastRateKeysPs = 0.000001
+            CallPrivate(form, "RenderFleet", {FleetTotals.FromClients({slow})})
+            Assert.Equal("Ok", form.ss3lbl1.Text)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub LogViewerFollowsTheEndAsTheLogGrows()
+        Using viewer As New FrmLogViewer()
+            CallPrivate(viewer, "ShowLines", {New String() {"a", "b"}})
+            ' Refreshes fill the list while busy, as RefreshLogAsync does.
+            SetPrivate(viewer, "_busy", True)
+            CallPrivate(viewer, "ShowLines", {New String() {"a", "b", "c"}})
+            CallPrivate(viewer, "ShowLines", {New String() {"a", "b", "c", "d"}})
+            Assert.Equal(3, viewer.lstLog.SelectedIndex)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub ClampedSliderIsLeftOutOfTheSave()
+        Using cfg As New FrmDnetcCfg()
+            SetPrivate(cfg, "_schema", ClientConfigSchema.Parse("{""fields"":[{""Name"":""rc5_threshold"",""Group"":""RC5-72"",""kind"":""number"",""value"":""20000""}]}"))
+            CallPrivate(cfg, "BindScroll", {cfg.hsbRc5Wus, cfg.lblRc5Wus, "Wu's ", "rc5_threshold", "RC5-72"})
+            Assert.Empty(DirectCast(CallPrivate(cfg, "CollectChanges", {}), Dictionary(Of String, String)))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub ObserveReportsAPlainFault()
+        Dim seen As New TaskCompletionSource(Of Exception)
+        UiHelpers.Observe(Task.Run(Sub() Throw New InvalidOperationException("x")), Sub(ex) seen.SetResult(ex))
+        Assert.True(seen.Task.Wait(5000))
+        Assert.IsType(Of InvalidOperationException)(seen.Task.Result)
+    End Sub
+
+    <Fact>
+    Public Sub LogKeepsEveryLineThroughReopensAndTakesANewNameWhenHeld()
+        Dim name = "t" & Guid.NewGuid().ToString("N")
+        Dim first As New DebugWriter(name), second As New DebugWriter(name)
+        second.WriteLine("second")
+        Dim reopens = Task.Run(Sub()
+                                   For i = 1 To 200 : first.ReOpen() : Next
+                               End Sub)
+        Dim written = 0
+        Do
+            first.WriteLine("line") : written += 1
+        Loop Until reopens.IsCompleted
+        first.Close() : second.Close()
+        Assert.Equal(written, File.ReadAllLines(first.Filename).Count(Function(l) l.EndsWith("] line")))
+        Assert.Contains("second", File.ReadAllText(first.Filename.Replace(".log", ".1.log")))
+    End Sub
+
     <Fact>
     Public Sub FleetTotalsAddTheAnsweringClients()
         Dim a As New ServiceClient With {.DataLoaded = True, .Response = ServiceResponse.ok, .DNET_Version = "2.9"}

@@ -6,6 +6,8 @@ Public Class DebugWriter
     Private Fs As FileStream
     Private LastDateNow As String = ""
     Private Loaded As Boolean = False ' If the file is not open yet.
+    ' The minute timer reopens the file on its own thread, so reopening and writing take turns.
+    Private ReadOnly Gate As New Object
 
     Private BasicLogName As String = "Log"
     Public Property Logname As String
@@ -67,34 +69,46 @@ Public Class DebugWriter
     End Sub
 
     Public Sub ReOpen()
-        Close()
-        ' If Previous file is only 0 bytes, delete it.
-        Try
-            ' Cleanup unwanted zero-bytes log.
-            Dim detFile As New FileInfo(Path.Combine(LogPath, BasicLogName & "_" & LastDateNow & ".log"))
-            If detFile.Exists AndAlso detFile.Length = 0 Then
-                detFile.Delete()
-            End If
-        Catch ex As Exception
-        End Try
+        SyncLock Gate
+            Close()
+            ' If Previous file is only 0 bytes, delete it.
+            Try
+                ' Cleanup unwanted zero-bytes log.
+                Dim detFile As New FileInfo(Path.Combine(LogPath, BasicLogName & "_" & LastDateNow & ".log"))
+                If detFile.Exists AndAlso detFile.Length = 0 Then
+                    detFile.Delete()
+                End If
+            Catch ex As Exception
+            End Try
 
-        ' The zero-byte check above uses the old date to find the file just closed, so this update
-        ' must stay after it.
-        LastDateNow = DateTime.UtcNow.ToString("dd.MM.yyyy")
-        Dim Attempts As Integer = 0
-        Try
-            ' Append keeps the earlier entries when the same day's file is reopened each minute.
-            Fs = New FileStream(Path.Combine(LogPath, BasicLogName & "_" & LastDateNow & If(Attempts > 0, "." & Attempts, "") & ".log"), FileMode.Append, FileAccess.Write)
-        Catch ex As Exception
-            Attempts += 1
-        End Try
-        Tracer.Writer = New StreamWriter(Fs)
-        ' Setup:
-        Debug.AutoFlush = True
-        Trace.Listeners.Add(Tracer)
-        ' Close stopped the timer, so it is started again here.
-        AutoWriteTimer.Start()
-        Loaded = True
+            ' The zero-byte check above uses the old date to find the file just closed, so this update
+            ' must stay after it.
+            LastDateNow = DateTime.UtcNow.ToString("dd.MM.yyyy")
+            Dim Attempts As Integer = 0
+            Do
+                Try
+                    ' Append keeps the earlier entries when the same day's file is reopened each minute.
+                    Fs = New FileStream(Path.Combine(LogPath, BasicLogName & "_" & LastDateNow & If(Attempts > 0, "." & Attempts, "") & ".log"), FileMode.Append, FileAccess.Write)
+                    Exit Do
+                Catch ex As Exception
+                    Attempts += 1
+                    ' When the suffixed names .1 to .9 fail too, nothing is logged until the next
+                    ' minute's ReOpen tries again.
+                    If Attempts > 9 Then
+                        ReportLoggingError(ex, NameOf(ReOpen) & "()")
+                        AutoWriteTimer.Start()
+                        Return
+                    End If
+                End Try
+            Loop
+            Tracer.Writer = New StreamWriter(Fs)
+            ' Setup:
+            Debug.AutoFlush = True
+            Trace.Listeners.Add(Tracer)
+            ' Close stopped the timer, so it is started again here.
+            AutoWriteTimer.Start()
+            Loaded = True
+        End SyncLock
     End Sub
 
     Public Sub Close()
@@ -117,48 +131,52 @@ Public Class DebugWriter
     End Sub
 
     Public Sub DumpStringTofile(ByVal ex As Exception, ByVal text As String, Optional ByVal ErrPart As String = "")
-        If Loaded Then
-            NewLogFile()
-            Try
-                With Tracer
-                    .WriteLine("###############")
-                    .WriteLine("#BEGIN OF DUMP#")
-                    .WriteLine("[" & DateTime.UtcNow.ToString & " UTC] The exception:")
-                    .WriteLine("----------------------------------------")
-                    .WriteLine(ex.ToString)
-                    .WriteLine("")
-                    .WriteLine("The input:")
-                    .WriteLine("----------")
-                    .WriteLine(text)
-                    ' Parts of zero or one character are left out.
-                    If ErrPart.Length > 1 Then
+        SyncLock Gate
+            If Loaded Then
+                NewLogFile()
+                Try
+                    With Tracer
+                        .WriteLine("###############")
+                        .WriteLine("#BEGIN OF DUMP#")
+                        .WriteLine("[" & DateTime.UtcNow.ToString & " UTC] The exception:")
+                        .WriteLine("----------------------------------------")
+                        .WriteLine(ex.ToString)
                         .WriteLine("")
-                        .WriteLine("The Error part:")
+                        .WriteLine("The input:")
                         .WriteLine("----------")
-                        .WriteLine(ErrPart)
-                    End If
-                    .WriteLine("#END OF DUMP#")
-                    .WriteLine("#############")
-                    .WriteLine("")
-                    .Flush()
-                End With
-            Catch ex2 As Exception
-                ReportLoggingError(ex2, "DumpStringToFile()")
-            End Try
-        End If
+                        .WriteLine(text)
+                        ' Parts of zero or one character are left out.
+                        If ErrPart.Length > 1 Then
+                            .WriteLine("")
+                            .WriteLine("The Error part:")
+                            .WriteLine("----------")
+                            .WriteLine(ErrPart)
+                        End If
+                        .WriteLine("#END OF DUMP#")
+                        .WriteLine("#############")
+                        .WriteLine("")
+                        .Flush()
+                    End With
+                Catch ex2 As Exception
+                    ReportLoggingError(ex2, "DumpStringToFile()")
+                End Try
+            End If
+        End SyncLock
     End Sub
 
     Public Sub WriteLine(ByVal Message As String)
         ' Before the first open or after Close, messages are dropped without any error.
-        If Loaded Then
-            NewLogFile()
-            Try
-                Tracer.WriteLine("[" & DateTime.UtcNow.ToString & " UTC] " & Message)
-                Tracer.Flush()
-            Catch ex As Exception
-                ReportLoggingError(ex, NameOf(WriteLine) & "()")
-            End Try
-        End If
+        SyncLock Gate
+            If Loaded Then
+                NewLogFile()
+                Try
+                    Tracer.WriteLine("[" & DateTime.UtcNow.ToString & " UTC] " & Message)
+                    Tracer.Flush()
+                Catch ex As Exception
+                    ReportLoggingError(ex, NameOf(WriteLine) & "()")
+                End Try
+            End If
+        End SyncLock
     End Sub
 
     Private Shared Sub ReportLoggingError(ex As Exception, where As String)

@@ -301,6 +301,8 @@ Public Partial Class FrmDnetcCfg
             _outOfRange.Add("  " & oField.Name & " = " & nRawValue &
                             " (panel accepts " & oBar.Minimum & " to " &
                             UiHelpers.UsableMaximum(oBar) & ")")
+            ' The clamped position stands for the stored value, so only a move of the slider sends it.
+            _original(oField.Name) = oBar.Value.ToString(CultureInfo.InvariantCulture)
         End If
 
         ' The label is set here directly because assigning an unchanged Value raises no
@@ -538,6 +540,7 @@ Public Partial Class FrmDnetcCfg
                                 2 & ").",
                                 "Client config", MessageBoxButtons.OK, MessageBoxIcon.Exclamation)
                 Me.Close()
+                Return
             End If
 
             BindAll()

@@ -136,6 +136,8 @@ Public Class FrmLogViewer
         Else
             lstLog.SelectedIndex = _lineSelected
         End If
+        ' The busy flag kept the handler from saving this, so the next refresh compares against it.
+        _lineSelected = lstLog.SelectedIndex
         ss1lbl2.Text = ""
     End Sub
 

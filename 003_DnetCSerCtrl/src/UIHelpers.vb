@@ -130,7 +130,7 @@ Public Module UiHelpers
 
         oTask.ContinueWith(
         Sub(t)
-            Dim ex = t.Exception
+            Dim ex As Exception = t.Exception
             ' Follows only the first inner chain, so the other exceptions of a multi-fault
             ' AggregateException are not reported.
             While ex IsNot Nothing AndAlso ex.InnerException IsNot Nothing

@@ -65,7 +65,7 @@ Partial Public Class FrmMain
             ' An ETA is appended only for a positive estimate. The seconds are scaled by 1000
             ' before being passed to Clock.
             If oTotals.SecondsToComplete > 0 Then
-                sEta = " " & Clock(CLng(Math.Min(oTotals.SecondsToComplete * 1000.0, Long.MaxValue)), False, False, True, True)
+                sEta = " " & Clock(If(oTotals.SecondsToComplete * 1000.0 >= Long.MaxValue, Long.MaxValue, CLng(oTotals.SecondsToComplete * 1000.0)), False, False, True, True)
             End If
             lblTodo.Text = "Todo: " & Num(oTotals.WuTodo) & " WU's (" & Num(oTotals.SuTodo) & " SU's)" & sEta
             lblDone.Text = "Done: " & Num(oTotals.WuDone) & " WU's (" & Num(oTotals.SuDone) & " SU's) " & dFraction.ToString("0.00%", CultureInfo.CurrentCulture)
@@ -132,6 +132,8 @@ Partial Public Class FrmMain
             _alertWus = 0
             _doneList = ""
             _suSinceBalloon = 0
+            _lastSummaryWus = CurrentClient.Data.WusSummary
+            _lastTodoWus = CurrentClient.Data.WusTodo
             Exit Sub
         End If
 
@@ -145,12 +147,13 @@ Partial Public Class FrmMain
             _alertWus += lDelta
             _lastSummaryWus = oCd.WusSummary
             _lastTodoWus = oCd.WusTodo
-            _suSinceBalloon += oCd.SusLastWuDone
+            ' A refresh that changed only the to-do count finished no WU, so it adds no SU's or name.
+            If lDelta > 0 Then _suSinceBalloon += oCd.SusLastWuDone
             #Disable Warning BC42016 ' Conversion from ... to ... may be a narrowing conversion
             ' Names are listed only for the first 14 WU's. After that a single "[...]" marker is
             ' appended, keeping the balloon text short.
             If _alertWus < 15 Then
-                If Not oCd.WuInfoLast.Length = 0 Then
+                If lDelta > 0 AndAlso Not oCd.WuInfoLast.Length = 0 Then
                     _doneList &= If(_doneList.Length > 0, ", ", "") & oCd.WuInfoLast
                 End If
             Else
@@ -587,6 +590,8 @@ Partial Public Class FrmMain
     End Sub
 
     Private Sub Ss3lbl6_Click(sender As Object, e As EventArgs) Handles ss3lbl6.Click
+        ' In fleet view there is no single client rate to copy.
+        If _fleetView Then Exit Sub
         CopyWithBalloon("Summary rate: " & CurrentClient.Data.SummaryrateInfo, "Summary rate copied to the clipboard")
     End Sub
 

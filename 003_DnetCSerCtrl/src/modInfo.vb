@@ -24,7 +24,7 @@ Public Module modInfo
     ''' ms gives " 1D 1:01:01.0".
     ''' </summary>
     Public Function Clock(ByVal iTime As Long, Optional ByVal GiveDays As Boolean = True, Optional ByVal GiveWeeks As Boolean = True, Optional ByVal MS As Boolean = True, Optional ByVal GiveMs As Boolean = True) As String
-        Dim days As Integer, weeks As Integer, months As String, Millisecs As Integer, hrs As Integer, mins As Integer, secs As Integer
+        Dim days As Long, weeks As Long, months As String, Millisecs As Integer, hrs As Long, mins As Integer, secs As Integer
 
 
         months = ""
@@ -40,7 +40,7 @@ Public Module modInfo
             iTime = CLng(iTime / 1000)
         End If
 
-        hrs = CInt(iTime \ 3600)
+        hrs = iTime \ 3600
         mins = CInt(Int((iTime - ((hrs * 3600))) \ 60))
         secs = CInt(iTime - ((hrs * 3600)) - ((mins * 60)))
 
