@@ -35,11 +35,11 @@ Public NotInheritable Class RequestContext
     _logWriter = If(log, Sub(m As String)
                          End Sub)
 
-    Dim remote As String = context.Request.UserHostAddress
+    Dim remote As String = context.Request.RemoteEndPoint?.ToString()
     If String.IsNullOrEmpty(remote) Then
       _ClientIp = "?"
     Else
-      '#UserHostAddress may carry a :port, remove it
+      '#The endpoint carries a :port, remove it
       Dim colon As Integer = remote.LastIndexOf(":"c)
       _ClientIp = If(colon > 0, remote.Substring(0, colon), remote)
     End If
