@@ -71,8 +71,8 @@ Public Module ServiceInstaller
         End If
 
         Console.WriteLine()
-        SetLogonAccount(account)
-        GrantUrlAcl(account)
+        ' A logon left or kept at LocalSystem reserves the prefixes for SYSTEM, as above.
+        GrantUrlAcl(If(SetLogonAccount(account), account, "NT AUTHORITY\SYSTEM"))
         Return 0
     End Function
 
@@ -80,8 +80,9 @@ Public Module ServiceInstaller
     ''' Points the service at a non-SYSTEM account. Windows stores the password
     ''' with the service entry, so it cannot be avoided -- it is read from the
     ''' console and handed to <c>sc.exe</c>, whose arguments are never echoed.
+    ''' Returns False when the service stays on LocalSystem.
     ''' </summary>
-    Private Sub SetLogonAccount(account As String)
+    Private Function SetLogonAccount(account As String) As Boolean
         Console.WriteLine($"The service will run as {account}.")
         Console.WriteLine(
             "Windows needs that account's password to store the logon.")
@@ -93,7 +94,7 @@ Public Module ServiceInstaller
         ' Escape in ReadPassword also lands here, because it returns an empty string.
         If password.Length = 0 Then
             Console.WriteLine("Skipped; the service stays as LocalSystem.")
-            Return
+            Return False
         End If
 
         ' The password goes through QuoteArgument so quotes and backslashes in it survive. redact
@@ -102,7 +103,7 @@ Public Module ServiceInstaller
                   $"password= {QuoteArgument(password)}", redact:=True) <> 0 Then
             Console.Error.WriteLine(
                 "Could not set the logon account. Set it in services.msc instead.")
-            Return
+            Return False
         End If
 
         Console.WriteLine("Logon account set.")
@@ -117,7 +118,8 @@ Public Module ServiceInstaller
             "  secpol.msc -> Local Policies -> User Rights Assignment")
         Console.WriteLine(
             $"  -> Log on as a service -> add {account}")
-    End Sub
+        Return True
+    End Function
 
     ''' <summary>
     ''' Wraps a value in quotes for a command line, escaping embedded quotes and
