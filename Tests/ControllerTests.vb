@@ -189,7 +189,7 @@ Public Class ControllerTests
             Assert.Null(day.Validate(value))
             Assert.Equal("05/03/2030", value)
             Assert.NotNull(day.Validate("2030-13-45"))
-            Assert.NotNull(text.Validate("12345"))
+            Assert.NotNull(text.Validate("123456"))
         Finally
             Threading.Thread.CurrentThread.CurrentCulture = saved
         End Try

@@ -65,7 +65,7 @@ Public NotInheritable Class SettingDefinition
             Case Else
                 Dim text = If(value, String.Empty).Trim()
                 ' A MaxLength of 0 turns off the length limit.
-                If MaxLength > 0 AndAlso text.Length >= MaxLength Then
+                If MaxLength > 0 AndAlso text.Length > MaxLength Then
                     Return Label & ": value is to long"
                 End If
                 value = text
