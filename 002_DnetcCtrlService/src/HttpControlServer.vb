@@ -75,17 +75,17 @@ Public NotInheritable Class HttpControlServer
         _running.Set()
 
         _acceptThread = New Thread(AddressOf AcceptLoop) With {.IsBackground = True, .Name = "dnetc-ctrl-http"}
-        _acceptThread.Start()
+        _acceptThread.Start(_listener)
         _log("SERVICE :: listening on " & String.Join(", ", _prefixes))
     End Sub
 
-    Private Sub AcceptLoop()
+    Private Sub AcceptLoop(listener As Object)
         While Not _stopping
             Dim context As HttpListenerContext
             Try
                 ' GetContext blocks. Stop or Close in StopListening makes it throw, and that
                 ' is the only way this loop ends.
-                context = _listener.GetContext()
+                context = DirectCast(listener, HttpListener).GetContext()
             Catch ex As HttpListenerException
                 ' An HttpListenerException during shutdown is expected, so it is logged only
                 ' when no stop was requested.
