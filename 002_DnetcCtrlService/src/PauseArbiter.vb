@@ -17,6 +17,8 @@ Option Infer On
 ''' </remarks>
 Public NotInheritable Class PauseArbiter
   Private ReadOnly _sync As New Object
+  '#Held from a reason change to its command, so commands reach the client in the order of the changes
+  Private ReadOnly _issueOrder As New Object
   Private ReadOnly _client As ClientController
   Private ReadOnly _log As IServiceLog
 
@@ -67,29 +69,31 @@ Public NotInheritable Class PauseArbiter
   Public Sub SetReason(reason As PauseReason, active As Boolean)
     Dim previous As PauseReason
     Dim current As PauseReason
-    SyncLock _sync
-      previous = _reasons
-      If active Then
-        _reasons = _reasons Or reason
-      Else
-        _reasons = _reasons And (Not reason)
+    SyncLock _issueOrder
+      SyncLock _sync
+        previous = _reasons
+        If active Then
+          _reasons = _reasons Or reason
+        Else
+          _reasons = _reasons And (Not reason)
+        End If
+        current = _reasons
+      End SyncLock
+
+      ' Setting a reason that is already set, or clearing one that is not, changes nothing and sends
+      ' no command.
+      If previous = current Then Return
+
+      _log.Write("PAUSE :: " & reason.ToString & If(active, " set", " cleared") & ", reasons now " & If(current = PauseReason.None, "none", current.ToString))
+
+      ' Only the step from no reason to some reason, or back, sends a command. Adding a second
+      ' reason while already paused stays silent.
+      If previous = PauseReason.None AndAlso current <> PauseReason.None Then
+        Issue(pause:=True, why:="reason " & reason.ToString)
+      ElseIf previous <> PauseReason.None AndAlso current = PauseReason.None Then
+        Issue(pause:=False, why:="last reason cleared")
       End If
-      current = _reasons
     End SyncLock
-
-    ' Setting a reason that is already set, or clearing one that is not, changes nothing and sends
-    ' no command.
-    If previous = current Then Return
-
-    _log.Write("PAUSE :: " & reason.ToString & If(active, " set", " cleared") & ", reasons now " & If(current = PauseReason.None, "none", current.ToString))
-
-    ' Only the step from no reason to some reason, or back, sends a command. Adding a second
-    ' reason while already paused stays silent.
-    If previous = PauseReason.None AndAlso current <> PauseReason.None Then
-      Issue(pause:=True, why:="reason " & reason.ToString)
-    ElseIf previous <> PauseReason.None AndAlso current = PauseReason.None Then
-      Issue(pause:=False, why:="last reason cleared")
-    End If
   End Sub
 
   ''' <summary>Forgets everything, used when a client (re-)connects</summary>
