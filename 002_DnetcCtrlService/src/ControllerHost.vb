@@ -221,10 +221,10 @@ Public NotInheritable Class ControllerHost
             Me._clientPath = If(sClientPath, "")
             Me._clientExeName = If(sExeName, "")
             Me._clientLogPath = If(sLogPath, "")
+            ' The client control needs to track the same location.
+            Me._clientControl.ClientPath = Me._clientPath
+            Me._clientControl.ClientExeName = Me._clientExeName
         End SyncLock
-        ' The client control needs to track the same location.
-        Me._clientControl.ClientPath = Me._clientPath
-        Me._clientControl.ClientExeName = Me._clientExeName
     End Sub
 
     ' Enters from a windows service or by a console test run
