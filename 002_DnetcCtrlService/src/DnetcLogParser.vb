@@ -384,7 +384,7 @@ Public NotInheritable Class DnetcLogParser
         ApplyBufferCounts(snap)
 
         If anchor < 0 Then
-            snap.ErrorMessage = "No Completed/Saved line found for " & If(snap.ProjectName, "(unknown project)") & "."
+            snap.ErrorMessage = "No Completed/Saved line found for " & If(snap.ProjectName.Length = 0, "(unknown project)", snap.ProjectName) & "."
             WriteTrace(snap.ErrorMessage)
             Return snap
         End If
