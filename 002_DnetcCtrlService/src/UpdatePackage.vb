@@ -317,7 +317,11 @@ Public NotInheritable Class UpdatePackage
             Return -1
         Finally
             If dataPtr <> IntPtr.Zero Then Marshal.FreeHGlobal(dataPtr)
-            If filePtr <> IntPtr.Zero Then Marshal.FreeHGlobal(filePtr)
+            If filePtr <> IntPtr.Zero Then
+                ' DestroyStructure frees the native copy of the path that StructureToPtr made.
+                Marshal.DestroyStructure(filePtr, GetType(WINTRUST_FILE_INFO))
+                Marshal.FreeHGlobal(filePtr)
+            End If
         End Try
     End Function
 End Class
