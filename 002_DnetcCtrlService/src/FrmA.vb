@@ -17,7 +17,7 @@ Public Class FrmA
     Public DataRefresh As Long = 0
     Private ReadOnly SuLastDone As Long = 0
     Private RunningLow As Long = 0
-    Private LastDate As Date = Date.UtcNow.ToString("dd.MM.yyyy")
+    Private LastDate As Date = Date.UtcNow.Date
     Private OldControllerRunning As Boolean = False
     Private NoReturn As Boolean = False
     Private ParserRunning As Boolean = False
@@ -60,7 +60,7 @@ Public Class FrmA
         End If
         Try
             Dim Dat0() As String = INIRead(MyIniFile, "Default", "Dayly", "").Split(";"c)
-            If Dat0.Count = 5 AndAlso Date.Parse(Dat0(0)) = Date.UtcNow.ToString("dd.MM.yyyy") Then
+            If Dat0.Count = 5 AndAlso Date.ParseExact(Dat0(0), "dd.MM.yyyy", Globalization.CultureInfo.InvariantCulture) = Date.UtcNow.Date Then
                 If IsNumeric(Dat0(1)) Then MaxDoneWu = CLng(Dat0(1))
                 If IsNumeric(Dat0(2)) Then MaxTodoWu = CLng(Dat0(2))
                 If IsNumeric(Dat0(3)) Then MaxDoneSu = CLng(Dat0(3))
@@ -105,7 +105,12 @@ Public Class FrmA
                 Threading.Thread.Sleep(10)
                 Continue Do
             End If
-            Dim context As Net.HttpListenerContext = Listener.GetContext()
+            Dim context As Net.HttpListenerContext
+            Try
+                context = Listener.GetContext()
+            Catch ex As Exception When Not ServerMayBeRunning
+                Exit Do 'listener stopped at shutdown
+            End Try
             HttpResponse = context.Response
             ClientIp = context.Request.UserHostAddress
             ClientIp = ClientIp.Substring(0, ClientIp.LastIndexOf(":"))
@@ -166,7 +171,11 @@ Public Class FrmA
                 Logging.WriteLine("ServerLoop err#" & Err.Number & " Msg: " & ex.Message)
                 SendMsg(PrepareJSON("Error", "Command recognized, but an error occured. Check log book for more information"), HttpResponse, HttpStatusCode.NotFound)
             End Try
-            HttpResponse.OutputStream.Close()
+            Try
+                HttpResponse.OutputStream.Close()
+            Catch ex As Exception
+                'client gone, nothing left to send
+            End Try
         Loop While ServerMayBeRunning
     End Sub
 
@@ -328,7 +337,7 @@ Public Class FrmA
                     SendMsg("Possible settings are: backup, backuptime, cleanlog, fetchlvl, lowbuffer, autoflush, autoflushval, megaflush, megaflushdate, megaflushout, megaflushouten, datarefresh. Example: -setting s:datatrefresh=60", HttpResponse)
                     Exit Sub
                 End If
-                Dim Sett() As String = Message.Replace("s:", "").Split({"="c}, 2)
+                Dim Sett() As String = Message.Substring(2).Split({"="c}, 2)
                 If Sett.Count <> 2 Then
                     SendMsg(PrepareJSON("Error", "Setting not right, try again example: -setting s:datatrefresh=60"), HttpResponse)
                     Exit Sub
@@ -943,12 +952,12 @@ Public Class FrmA
             Logging.DumpStringTofile(ex, "BgwGetData_RunWorkerCompleted: get core", "")
         End Try
         'checkmax
-        If LastDate <> Date.UtcNow.ToString("dd.MM.yyyy") Then
+        If LastDate <> Date.UtcNow.Date Then
             MaxDoneWu = Convert.ToUInt64(Parsed(2))
             MaxTodoWu = Convert.ToUInt64(Parsed(1))
             MaxDoneSu = Convert.ToUInt64(Parsed(22))
             MaxTodoSu = Convert.ToUInt64(Parsed(21))
-            LastDate = Date.UtcNow.ToString("dd.MM.yyyy")
+            LastDate = Date.UtcNow.Date
         Else
             If MaxDoneWu < Convert.ToUInt64(Parsed(2)) Then MaxDoneWu = Convert.ToUInt64(Parsed(2))
             If MaxTodoWu < Convert.ToUInt64(Parsed(1)) Then MaxTodoWu = Convert.ToUInt64(Parsed(1))
@@ -961,7 +970,7 @@ Public Class FrmA
             INIWrite(MyIniFile, "Default", "Dnet_Path", Dnet_Path)
             INIWrite(MyIniFile, "Default", "Dnet_Exe", Dnet_Exe_Name)
             INIWrite(MyIniFile, "Default", "Info", String.Join("==", Parsed))
-            INIWrite(MyIniFile, "Default", "Dayly", Date.UtcNow.ToString("dd.MM.yyyy") & ";" & MaxDoneWu & ";" & MaxTodoWu & ";" & MaxDoneSu & ";" & MaxTodoSu)
+            INIWrite(MyIniFile, "Default", "Dayly", Date.UtcNow.ToString("dd.MM.yyyy", Globalization.CultureInfo.InvariantCulture) & ";" & MaxDoneWu & ";" & MaxTodoWu & ";" & MaxDoneSu & ";" & MaxTodoSu)
         Catch ex As Exception
             Logging.DumpStringTofile(ex, "BgwGetData_RunWorkerCompleted: write to ini", "")
         End Try
@@ -1111,7 +1120,7 @@ Public Class FrmA
         'backup
         Try
             If CBool(INIRead(MyIniFile, "Setting", "BackUp", 0)) Then
-                If CLng(INIRead(MyIniFile, "Default", "LastDone", 0)) > CInt(INIRead(MyIniFile, "Setting", "BackUpTime", 0)) Or (CLng(Parsed(2)) - CLng(INIRead(MyIniFile, "Default", "LastDone"))) > CInt(INIRead(MyIniFile, "Setting", "BackUpTime", 0)) Then
+                If CLng(INIRead(MyIniFile, "Default", "LastDone", 0)) > CLng(Parsed(2)) Or (CLng(Parsed(2)) - CLng(INIRead(MyIniFile, "Default", "LastDone", 0))) > CInt(INIRead(MyIniFile, "Setting", "BackUpTime", 0)) Then
                     Back_Up()
                 End If
             End If
@@ -1125,19 +1134,22 @@ Public Class FrmA
     Private Sub Back_Up()
         If IsBackingUp Then Exit Sub
         IsBackingUp = True
-        Dim cDnetInBufName As String = INIRead(Path.Combine(Dnet_Path, Dnet_Exe_Name & ".ini"), "buffers", "buffer-File-basename", "buff-in")
-        Dim cDnetOutBufName As String = INIRead(Path.Combine(Dnet_Path, Dnet_Exe_Name & ".ini"), "buffers", "output-File-basename", "buff-out")
-        Dim cDnetBakSuff As String = "_backup_" & Now.ToString("yyyyMMdd-HHmmss") & ".r72"
-        If File.Exists(Path.Combine(Dnet_Path, cDnetOutBufName & cDnetBakSuff)) Then
-            File.Delete(Path.Combine(Dnet_Path, cDnetOutBufName & cDnetBakSuff))
-        End If
-        FileCopy(Path.Combine(Dnet_Path, cDnetOutBufName & ".r72"), Path.Combine(Dnet_Path, cDnetOutBufName & cDnetBakSuff))
-        If File.Exists(Path.Combine(Dnet_Path, cDnetInBufName & cDnetBakSuff)) Then
-            File.Delete(Path.Combine(Dnet_Path, cDnetInBufName & cDnetBakSuff))
-        End If
-        FileCopy(Path.Combine(Dnet_Path, cDnetInBufName & ".r72"), Path.Combine(Dnet_Path, cDnetInBufName & cDnetBakSuff))
-        INIWrite(MyIniFile, "Default", "LastDone", CInt(Parsed(2)))
-        IsBackingUp = False
+        Try
+            Dim cDnetInBufName As String = INIRead(Path.Combine(Dnet_Path, Dnet_Exe_Name & ".ini"), "buffers", "buffer-File-basename", "buff-in")
+            Dim cDnetOutBufName As String = INIRead(Path.Combine(Dnet_Path, Dnet_Exe_Name & ".ini"), "buffers", "output-File-basename", "buff-out")
+            Dim cDnetBakSuff As String = "_backup_" & Now.ToString("yyyyMMdd-HHmmss") & ".r72"
+            If File.Exists(Path.Combine(Dnet_Path, cDnetOutBufName & cDnetBakSuff)) Then
+                File.Delete(Path.Combine(Dnet_Path, cDnetOutBufName & cDnetBakSuff))
+            End If
+            FileCopy(Path.Combine(Dnet_Path, cDnetOutBufName & ".r72"), Path.Combine(Dnet_Path, cDnetOutBufName & cDnetBakSuff))
+            If File.Exists(Path.Combine(Dnet_Path, cDnetInBufName & cDnetBakSuff)) Then
+                File.Delete(Path.Combine(Dnet_Path, cDnetInBufName & cDnetBakSuff))
+            End If
+            FileCopy(Path.Combine(Dnet_Path, cDnetInBufName & ".r72"), Path.Combine(Dnet_Path, cDnetInBufName & cDnetBakSuff))
+            INIWrite(MyIniFile, "Default", "LastDone", CInt(Parsed(2)))
+        Finally
+            IsBackingUp = False
+        End Try
     End Sub
 
     Private Function GetDnetcStatus(ByVal GetStatus As DNetcStatus) As Boolean
