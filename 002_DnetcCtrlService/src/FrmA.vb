@@ -334,12 +334,12 @@ Public Class FrmA
         If Message.Substring(0, 2) = "s:" Then
             Try
                 If Message.Substring(0, 7) = "s:?help" Then
-                    SendMsg("Possible settings are: backup, backuptime, cleanlog, fetchlvl, lowbuffer, autoflush, autoflushval, megaflush, megaflushdate, megaflushout, megaflushouten, datarefresh. Example: -setting s:datatrefresh=60", HttpResponse)
+                    SendMsg("Possible settings are: backup, backuptime, cleanlog, fetchlvl, lowbuffer, autoflush, autoflushval, megaflush, megaflushdate, megaflushout, megaflushouten, datarefresh. Example: -setting s:datarefresh=60", HttpResponse)
                     Exit Sub
                 End If
                 Dim Sett() As String = Message.Substring(2).Split({"="c}, 2)
                 If Sett.Count <> 2 Then
-                    SendMsg(PrepareJSON("Error", "Setting not right, try again example: -setting s:datatrefresh=60"), HttpResponse)
+                    SendMsg(PrepareJSON("Error", "Setting not right, try again example: -setting s:datarefresh=60"), HttpResponse)
                     Exit Sub
                 End If
                 If Sett(1) = "false" Then
@@ -451,6 +451,8 @@ Public Class FrmA
                         INIWrite(MyIniFile, "Setting", "MegaFlushOutEnable", CStr(Sett(1)))
                     End If
                     If Not NoReturn Then Setting("g:megaflushouten")
+                Else
+                    SendMsg(PrepareJSON("Error", "Setting not recognised, try ?help"), HttpResponse)
                 End If
             Catch ex As Exception
                 SendMsg(PrepareJSON("Error", ex.Message), HttpResponse)
@@ -585,7 +587,7 @@ Public Class FrmA
     Private Sub StartStop(ByVal bStop As Boolean, Optional ReStart As Boolean = False)
         Dim ws As ServiceProcess.ServiceController = Nothing
         For Each label As ServiceProcess.ServiceController In ServiceProcess.ServiceController.GetServices
-            If label.ServiceName.IndexOf("distributed.net") > 0 Then
+            If label.ServiceName.IndexOf("distributed.net") > -1 Then
                 ws = label
                 Exit For
             End If
@@ -625,7 +627,8 @@ Public Class FrmA
                 End If
             End If
         Catch ex As Exception
-            'no exit, else skip rest
+            Logging.WriteLine(ClientIp & " :: Stopping DNET client failed: " & ex.Message)
+            Exit Sub
         End Try
         'continue
         Logging.WriteLine(ClientIp & " :: Starting DNET client")
@@ -902,9 +905,9 @@ Public Class FrmA
                     .SendChunked = False
                     .ContentType = "application/octet-stream"
                     .AddHeader("Content-disposition", "attachment; filename=" & IO.Path.GetFileName(File2Send))
-                    fsSource.CopyTo(.OutputStream)
                     .StatusCode = CInt(HttpStatusCode.OK)
                     .StatusDescription = HttpStatusCode.OK.ToString
+                    fsSource.CopyTo(.OutputStream)
                     .OutputStream.Close()
                 End With
             End Using
@@ -996,6 +999,7 @@ Public Class FrmA
                     Next
                     StartStop(False)
                 Else
+                    ParserRunning = False
                     Exit Sub
                 End If
             End If
@@ -1214,7 +1218,7 @@ Public Class FrmA
     Private Function GetDnetcData(ByVal GetStatus As DNetcStatus) As DnetClientdata
         SyncLock DnetClientLock
             If DnetClient.Count = 0 Then Return New DnetClientdata
-            For i As Integer = 0 To DnetClient.Count - 1
+            For i As Integer = DnetClient.Count - 1 To 0 Step -1
                 If DnetClient.Item(i).Status = GetStatus Then
                     Try
                         Using proc As Process = Process.GetProcessById(DnetClient.Item(i).ProcessId)
