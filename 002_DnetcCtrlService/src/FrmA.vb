@@ -112,7 +112,7 @@ Public Class FrmA
                 Exit Do 'listener stopped at shutdown
             End Try
             HttpResponse = context.Response
-            ClientIp = context.Request.UserHostAddress
+            ClientIp = context.Request.RemoteEndPoint.ToString
             ClientIp = ClientIp.Substring(0, ClientIp.LastIndexOf(":"))
             Try
                 Dim Temp As String = context.Request.RawUrl.ToLower
@@ -438,7 +438,7 @@ Public Class FrmA
                     If Not NoReturn Then Setting("g:megaflushout")
                 ElseIf Sett(0).Length = 13 AndAlso Sett(0).Substring(0, 13) = "megaflushdate" Then
                     Try
-                        INIWrite(MyIniFile, "Setting", "MegaFlushdate", Date.Parse(Sett(1)))
+                        INIWrite(MyIniFile, "Setting", "MegaFlushdate", Date.ParseExact(Sett(1), "d/M/yyyy", Globalization.CultureInfo.InvariantCulture))
                         If Not NoReturn Then Setting("g:megaflushdate")
                     Catch ex As Exception
                         SendMsg(PrepareJSON("Error", "Megaflushdate: Your date isn't parsed as a date try day/month/year (dd/mm/yyyy i.e. 23/12/2099)"), HttpResponse)
@@ -658,6 +658,7 @@ Public Class FrmA
             Try
                 If GetDnetcStatus(DNetcStatus.flush) And Not DoBoth Then Exit Sub
                 If GetDnetcStatus(DNetcStatus.update) Then
+                    Exit Sub
                 ElseIf INIRead(MyIniFile, "Setting", "MegaFlush", 0) Then
                     Logging.WriteLine(ClientIp & " :: FetchFlush: Not flushing, you're in MegaFlush mode")
                     Exit Sub
