@@ -64,10 +64,11 @@ Public NotInheritable Class Controller
         End Function
     End Class
 
-    ''' <summary>GET (or POST with a body) one command; any status comes back, no exception.</summary>
-    Public Shared Function Send(command As String, Optional body As String = Nothing, Optional timeoutMs As Integer = 60000) As Reply
+    ''' <summary>GET (or POST with a body) one command, as a browser marks it when site is given; any status comes back, no exception.</summary>
+    Public Shared Function Send(command As String, Optional body As String = Nothing, Optional timeoutMs As Integer = 60000, Optional site As String = Nothing) As Reply
         Dim request = CType(WebRequest.Create(BaseUrl & command), HttpWebRequest)
         request.Timeout = timeoutMs
+        If site IsNot Nothing Then request.Headers("Sec-Fetch-Site") = site
         If body IsNot Nothing Then
             request.Method = "POST"
             Dim bytes = Text.Encoding.UTF8.GetBytes(body)

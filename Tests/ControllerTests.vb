@@ -63,6 +63,9 @@ Public Class ControllerTests
             Assert.Contains("between 3 and 100", refused.Body)
             Assert.Contains("Unknown setting 'nosuch'", Controller.Send("setting?s:nosuch=1").Body)
             Assert.Equal(404, Controller.Send("setting?s:fetchlvl").Status)
+            ' A page of another site can make the browser send it; the browser marks it so.
+            Assert.Equal(403, Controller.Send("setting?s:fetchlvl=20", site:="cross-site").Status)
+            Assert.Equal(200, Controller.Send("setting?g:fetchlvl", site:="same-origin").Status)
             Assert.Contains("FetchLvl=50", File.ReadAllText(c.IniPath))
         End Using
     End Sub

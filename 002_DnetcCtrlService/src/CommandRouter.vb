@@ -78,6 +78,14 @@ Public NotInheritable Class CommandRouter
             Return
         End If
 
+        ' A page of another site open in the browser can make it send any command, so none is
+        ' taken from such a page.
+        If ctx.IsCrossSite Then
+            ctx.WriteLog(ctx.ClientIp & " :: '" & name & "' refused, sent for a page of another site")
+            ctx.SendError("Commands are not taken from pages of other sites", HttpStatusCode.Forbidden)
+            Return
+        End If
+
         ' The refusal comes before the handler runs, so a remote request never reaches it.
         If commando.RequiresLoopback AndAlso Not ctx.IsLoopback Then
             ctx.WriteLog(ctx.ClientIp & " :: '" & name & "' refused, not a local request")

@@ -118,7 +118,11 @@ Public Class FrmA
                 Dim Temp As String = context.Request.RawUrl.ToLower
                 If Temp.Substring(0, 1) = "/" Then Temp = Temp.Substring(1)
                 Temp = Temp.Replace("%20", " ")
-                If Temp.Length = 4 AndAlso Temp.Substring(0, 4) = "stop" Then
+                'a page of another site open in the browser can make it send any command, so none is taken from it
+                Dim Site As String = context.Request.Headers("Sec-Fetch-Site"), Origin As String = context.Request.Headers("Origin")
+                If (Site IsNot Nothing AndAlso Site <> "same-origin" AndAlso Site <> "none") OrElse (Origin IsNot Nothing AndAlso Not String.Equals(Origin, context.Request.Url.GetLeftPart(UriPartial.Authority), StringComparison.OrdinalIgnoreCase)) Then
+                    SendMsg(PrepareJSON("Error", "Commands are not taken from pages of other sites"), HttpResponse, HttpStatusCode.Forbidden)
+                ElseIf Temp.Length = 4 AndAlso Temp.Substring(0, 4) = "stop" Then
                     StartStop(True)
                 ElseIf Temp.Length = 4 AndAlso Temp.Substring(0, 4) = "info" Then
                     GiveInfo()

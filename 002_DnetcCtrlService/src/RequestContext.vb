@@ -24,6 +24,9 @@ Public NotInheritable Class RequestContext
   '#True if the connection comes from the same machine as the service
   Public ReadOnly Property IsLoopback As Boolean
 
+  '#True if a browser sent it for a page of another site (its Sec-Fetch-Site, or an Origin that is not this host)
+  Public ReadOnly Property IsCrossSite As Boolean
+
   '#How writing a message to the log book is done. Optional so the context can be used on its own.
   Private ReadOnly _logWriter As Action(Of String)
 
@@ -52,6 +55,11 @@ Public NotInheritable Class RequestContext
     Catch
       _IsLoopback = False
     End Try
+
+    Dim site As String = context.Request.Headers("Sec-Fetch-Site")
+    Dim origin As String = context.Request.Headers("Origin")
+    _IsCrossSite = (site IsNot Nothing AndAlso site <> "same-origin" AndAlso site <> "none") OrElse
+                   (origin IsNot Nothing AndAlso Not String.Equals(origin, context.Request.Url.GetLeftPart(UriPartial.Authority), StringComparison.OrdinalIgnoreCase))
 
     _RawCommand = NormaliseCommand(context.Request.RawUrl)
   End Sub
