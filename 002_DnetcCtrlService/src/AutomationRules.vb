@@ -168,6 +168,11 @@ Public NotInheritable Class AutomationRules
     Private Sub UpdateDailyPeaks()
         Try
             Dim snapshot = _context.Parser.Snapshot
+            ' The first pass of a new UTC day starts the day's peaks from zero.
+            If _host.PeaksDay <> Date.UtcNow.Date Then
+                _host.PeaksDay = Date.UtcNow.Date
+                _host.MaxTodoWu = 0 : _host.MaxTodoSu = 0 : _host.MaxDoneWu = 0 : _host.MaxDoneSu = 0
+            End If
             ' An untrusted snapshot leaves both peaks of that kind untouched for this pass.
             If snapshot.TodoTrusted Then
                 Raise(Function() _host.MaxTodoWu, Sub(v) _host.MaxTodoWu = v, ParsedLong(1), "MaxTodoWu")

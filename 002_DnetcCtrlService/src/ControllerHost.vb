@@ -162,6 +162,8 @@ Public NotInheritable Class ControllerHost
     Public Property MaxTodoWu As Long Implements IControllerContext.MaxTodoWu
     Public Property MaxDoneSu As Long Implements IControllerContext.MaxDoneSu
     Public Property MaxTodoSu As Long Implements IControllerContext.MaxTodoSu
+    ' The UTC day the peaks belong to; LoadDailyPeaks keeps only today's.
+    Friend Property PeaksDay As Date = Date.UtcNow.Date
 
     Public ReadOnly Property ParserBusy As Boolean Implements IControllerContext.ParserBusy
         Get
