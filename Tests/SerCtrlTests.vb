@@ -148,6 +148,8 @@ Public Class SerCtrlTests
             slow.Data.SusTodo = 80 : slow.Data.LastRateKeysPs = 0.000001
             CallPrivate(form, "RenderFleet", {FleetTotals.FromClients({slow})})
             Assert.Equal("Ok", form.ss3lbl1.Text)
+            ' Out of the tray while the display is there, as the form's closing does.
+            form.TrayIcon1.Visible = False
         End Using
     End Sub
 
