@@ -74,18 +74,19 @@ Public NotInheritable Class HttpControlServer
 
         _running.Set()
 
-        _acceptThread = New Thread(AddressOf AcceptLoop) With {.IsBackground = True, .Name = "dnetc-ctrl-http"}
-        _acceptThread.Start(_listener)
+        Dim listener = _listener
+        _acceptThread = New Thread(Sub() AcceptLoop(listener)) With {.IsBackground = True, .Name = "dnetc-ctrl-http"}
+        _acceptThread.Start()
         _log("SERVICE :: listening on " & String.Join(", ", _prefixes))
     End Sub
 
-    Private Sub AcceptLoop(listener As Object)
+    Private Sub AcceptLoop(listener As HttpListener)
         While Not _stopping
             Dim context As HttpListenerContext
             Try
                 ' GetContext blocks. Stop or Close in StopListening makes it throw, and that
                 ' is the only way this loop ends.
-                context = DirectCast(listener, HttpListener).GetContext()
+                context = listener.GetContext()
             Catch ex As HttpListenerException
                 ' An HttpListenerException during shutdown is expected, so it is logged only
                 ' when no stop was requested.
