@@ -66,7 +66,7 @@ Module modMain
             Dim DnetLogPath As String, DnetLogFile As String, DnetName As String, CMDline As String
             Dim i As Integer, Element As Integer, k As Integer, PCname As String = "", PCResults As String = "", Pc As Integer, Info As String = "", OutDir As String = StartupPath
             Dim TotalSut As Long = 0, TotalSud As Long = 0
-            Dim ProjS As String = "rc5", IsOffline As Boolean
+            Dim ProjS As String = "rc5", IsOnline As Boolean
             Dim TotalRate As Long
             For i = 0 To My.Application.CommandLineArgs.Count - 1
 
@@ -123,10 +123,10 @@ Module modMain
             For Pc = 0 To CLng(MyINI.INIRead(dnetc_ctrl_path, "NetPC", "MaxNetPc", 0))
 
                 PCResults = ""
-                ' Despite its name, IsOffline True means the machine is reachable and its log will
-                ' be parsed. False means the saved Info values are shown instead. The default pc
-                ' is always False, so it only ever shows saved values.
-                IsOffline = True
+                ' IsOnline True means the machine is reachable and its log will be parsed. False
+                ' means the saved Info values are shown instead. The default pc is always False,
+                ' so it only ever shows saved values.
+                IsOnline = True
 
                 ' Parsed is not local to this loop, so it is cleared to keep one machine's figures
                 ' from leaking into the next. Fields missing from a short saved Info string stay
@@ -146,7 +146,7 @@ Module modMain
                     DnetLogPath = MyINI.INIRead(dnetc_ctrl_path, "Default", "Dnet_Path", "C:\program files\distributed.net\")
                     DnetLogFile = MyINI.INIRead(dnetc_ctrl_path, "Default", "Dnet_Log", "dnetc.log")
                     DnetName = MyINI.INIRead(dnetc_ctrl_path, "Default", "Dnet_Exe", "dnetc")
-                    IsOffline = False
+                    IsOnline = False
                 End If
                 CMDline = DnetName & ".ini"
 
@@ -154,17 +154,17 @@ Module modMain
                 ' test. If it is missing, the machine falls back to its saved Info.
                 If Not File.Exists(Path.Combine(DnetLogPath, CMDline)) Then
                     PCResults = PCResults & "<p /><font color='#ff0000'><b>" & PCname & "</b> is offline or network Error. Taking old value's</font><p />" & Environment.NewLine
-                    IsOffline = False
+                    IsOnline = False
                 End If
 
                 ' Check here for logfile
-                If Not File.Exists(Path.Combine(DnetLogPath, DnetLogFile)) And IsOffline Then
+                If Not File.Exists(Path.Combine(DnetLogPath, DnetLogFile)) And IsOnline Then
                     ' This is reached only for a reachable machine whose log is missing. Only the
                     ' message is shown, and its figures stay out of the totals.
                     PCResults = PCResults & "<p /><font color='#ff0000'>There is no log file found for <b>" & PCname & "</b></font><p />" & Environment.NewLine
                 Else
 
-                    If Not IsOffline Then
+                    If Not IsOnline Then
                         ' gets the save pc info
 
                         If Pc = 0 Then
@@ -199,7 +199,7 @@ Module modMain
                     PCResults = PCResults & Environment.NewLine & GetTemplate(temp)
                     ' get the info
 
-                    If IsOffline AndAlso Pc > 0 Then
+                    If IsOnline AndAlso Pc > 0 Then
                         DnetLogParser(DnetLogPath, DnetLogFile, DnetName, Project, False, MyINI.INIRead(Path.Combine(DnetLogPath, CMDline), "buffers", "buffer-File-basename", "buff-in"), MyINI.INIRead(Path.Combine(DnetLogPath, CMDline), "buffers", "output-file-basename", "buff-out"))
                         ' save info
                         Info = Parsed(0)
