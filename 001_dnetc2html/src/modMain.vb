@@ -63,7 +63,7 @@ Module modMain
             Dim dnetc_ctrl_path As String = ""
             Dim temp As String = "dnetc_template.tpl", Stats As String = ""
             Dim TotalWorkunitTodo As Long = 0, TotalWorkunitDone As Long = 0
-            Dim DnetLogPath As String, DnetLogFile As String, DnetName As String, CMDline As String
+            Dim DnetLogPath As String, DnetLogFile As String, DnetName As String, DnetIniFile As String
             Dim i As Integer, Element As Integer, k As Integer, PCname As String = "", PCResults As String = "", Pc As Integer, Info As String = "", OutDir As String = StartupPath
             Dim TotalSut As Long = 0, TotalSud As Long = 0
             Dim ProjS As String = "rc5", IsOnline As Boolean
@@ -148,11 +148,11 @@ Module modMain
                     DnetName = MyINI.INIRead(dnetc_ctrl_path, "Default", "Dnet_Exe", "dnetc")
                     IsOnline = False
                 End If
-                CMDline = DnetName & ".ini"
+                DnetIniFile = DnetName & ".ini"
 
                 ' The client's own ini file (Exe name plus ".ini") serves as the reachability
                 ' test. If it is missing, the machine falls back to its saved Info.
-                If Not File.Exists(Path.Combine(DnetLogPath, CMDline)) Then
+                If Not File.Exists(Path.Combine(DnetLogPath, DnetIniFile)) Then
                     PCResults = PCResults & "<p /><font color='#ff0000'><b>" & PCname & "</b> is offline or network Error. Taking old value's</font><p />" & Environment.NewLine
                     IsOnline = False
                 End If
@@ -200,7 +200,7 @@ Module modMain
                     ' get the info
 
                     If IsOnline AndAlso Pc > 0 Then
-                        DnetLogParser(DnetLogPath, DnetLogFile, DnetName, Project, False, MyINI.INIRead(Path.Combine(DnetLogPath, CMDline), "buffers", "buffer-File-basename", "buff-in"), MyINI.INIRead(Path.Combine(DnetLogPath, CMDline), "buffers", "output-file-basename", "buff-out"))
+                        DnetLogParser(DnetLogPath, DnetLogFile, DnetName, Project, False, MyINI.INIRead(Path.Combine(DnetLogPath, DnetIniFile), "buffers", "buffer-File-basename", "buff-in"), MyINI.INIRead(Path.Combine(DnetLogPath, DnetIniFile), "buffers", "output-file-basename", "buff-out"))
                         ' save info
                         Info = Parsed(0)
                         ' The string is built in the same "==" order that the split above reads
