@@ -61,7 +61,7 @@ Module modMain
                 Return
             End If
             Dim dnetc_ctrl_path As String = ""
-            Dim temp As String = "dnetc_template.tpl", Stats As String = ""
+            Dim TemplateName As String = "dnetc_template.tpl", Stats As String = ""
             Dim TotalWorkunitTodo As Long = 0, TotalWorkunitDone As Long = 0
             Dim DnetLogPath As String, DnetLogFile As String, DnetName As String, DnetIniFile As String
             Dim i As Integer, Element As Integer, k As Integer, PCname As String = "", PCResults As String = "", Pc As Integer, Info As String = "", OutDir As String = StartupPath
@@ -79,7 +79,7 @@ Module modMain
 
                 If My.Application.CommandLineArgs(i).IndexOf("-s:") > -1 Then dnetc_ctrl_path = My.Application.CommandLineArgs(i).Replace("-s:", "")
                 If My.Application.CommandLineArgs(i).IndexOf("-t:") > -1 Then
-                    temp = My.Application.CommandLineArgs(i).Replace("-t:", "")
+                    TemplateName = My.Application.CommandLineArgs(i).Replace("-t:", "")
                 End If
                 If My.Application.CommandLineArgs(i).IndexOf("-p:") > -1 Then ProjS = My.Application.CommandLineArgs(i).Replace("-p:", "").ToLower()
 
@@ -196,7 +196,7 @@ Module modMain
                     End If
                     ' The template is loaded once per machine. Its total placeholders are only
                     ' filled after the loop, so every copy shows the same totals.
-                    PCResults = PCResults & Environment.NewLine & GetTemplate(temp)
+                    PCResults = PCResults & Environment.NewLine & GetTemplate(TemplateName)
                     ' get the info
 
                     If IsOnline AndAlso Pc > 0 Then
