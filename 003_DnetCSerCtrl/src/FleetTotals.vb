@@ -43,7 +43,7 @@ Public NotInheritable Class FleetTotals
             oTotals.Clients += 1
             ' Clients that did not answer still count in Clients but add nothing to the sums, so
             ' Responding never exceeds Clients.
-            If Not oClient.DataLoaded OrElse oClient.Response <> TransportStatus.Ok Then
+            If Not oClient.DataLoaded OrElse oClient.Response <> ServiceResponse.ok Then
                 oTotals.AnyUnreachable = True
                 Continue For
             End If
