@@ -537,7 +537,7 @@ Public Partial Class FrmDnetcCfg
                                 sIssue & Environment.NewLine &
                                 Environment.NewLine &
                                 "The service needs to support the 'config' command (DataVersion " &
-                                2 & ").",
+                                ServiceCapabilities.ConfigPanelVersion & ").",
                                 "Client config", MessageBoxButtons.OK, MessageBoxIcon.Exclamation)
                 Me.Close()
                 Return

@@ -386,7 +386,7 @@ Partial Public Class FrmMain
             MnuCtrlService.Text = "S&ervice [" & CurrentClient.ServiceVersion & "]"
             MnuCtrlService.Enabled = True
             ' The extra service items require DataVersion above 1.
-            If CurrentClient.DataVersion > 1 Then
+            If CurrentClient.DataVersion > ServiceCapabilities.LegacyVersion Then
                 CtrlServExtra.Enabled = True
             Else
                 CtrlServExtra.Enabled = False
