@@ -416,9 +416,8 @@ Public NotInheritable Class CtrlSettings
         HtmlPath = ReadString(SecSetting, "Html_Path", "")
         WriteHtml = ReadBool(SecSetting, "ToHtml", False)
         AutoFlush = ReadBool(SecSetting, "AutoFlush", False)
-        ' The floor is MaxNetPcs, so changing that constant moves this floor too; with 100, a
-        ' stored 50 reads back as 100.
-        AutoFlushVal = Clamp(ReadInt(SecSetting, "AutoFlushVal", 1000), MaxNetPcs, 1000000)
+        ' The range is the settings slider's, 100..1000000: a stored 50 reads back as 100.
+        AutoFlushVal = Clamp(ReadInt(SecSetting, "AutoFlushVal", 1000), 100, 1000000)
         BackUp = ReadBool(SecSetting, "BackUp", False)
         ' Only a floor: a stored 0 becomes 2, and any larger value is kept.
         BackUpTime = Math.Max(2, ReadInt(SecSetting, "BackUpTime", 2))
