@@ -570,7 +570,7 @@ Public NotInheritable Class CtrlSettings
         ' With no file set, every read yields the fallback.
         If String.IsNullOrEmpty(_iniFile) Then Return sFallback
         Try
-            Dim val As String = Convert.ToString(MyINI.INIRead(_iniFile, sSection, sKey, sFallback))
+            Dim val As String = MyINI.INIRead(_iniFile, sSection, sKey, sFallback)
             If val Is Nothing Then Return sFallback
             Return val
         Catch ex As Exception

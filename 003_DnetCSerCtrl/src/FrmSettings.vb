@@ -107,7 +107,7 @@ Public Class FrmSettings
         'give back its version on the checkbox caption
         Dim ver As String = ""
         Try
-            ver = Convert.ToString(modInfo.GetFileVersionInfo(exe))
+            ver = modInfo.GetFileVersionInfo(exe)
         Catch ex As Exception
             ver = ""
         End Try
