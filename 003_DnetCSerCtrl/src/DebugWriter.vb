@@ -41,7 +41,7 @@ Public Class DebugWriter
     Private LastMinute As Integer
     Public Sub TimerElapsed(sender As Object, e As System.Timers.ElapsedEventArgs)
         '  Check by minutes...( Faster than by hour. )
-        Select Case CInt(DateTime.UtcNow.Minute) - LastMinute
+        Select Case DateTime.UtcNow.Minute - LastMinute
             ' Minute values wrap from 59 to 0, so a negative difference also counts as a change,
             ' and the file is then closed and reopened even if the date is the same.
             Case Is >= 1, Is < 0

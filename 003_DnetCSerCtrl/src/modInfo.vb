@@ -41,8 +41,8 @@ Public Module modInfo
         End If
 
         hrs = iTime \ 3600
-        mins = CInt(Int((iTime - ((hrs * 3600))) \ 60))
-        secs = CInt(iTime - ((hrs * 3600)) - ((mins * 60)))
+        mins = CInt((iTime - hrs * 3600) \ 60)
+        secs = CInt(iTime - hrs * 3600 - mins * 60)
 
         If GiveDays Then
             days = hrs \ 24
