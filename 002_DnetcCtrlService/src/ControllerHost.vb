@@ -355,17 +355,17 @@ Public NotInheritable Class ControllerHost
             Dim stored = Me._ini.Read(Me.ControllerIniPath, "Default", "Dayly", "")
             ' The key "Dayly" must match the one SaveDailyPeaks writes.
             If stored.Length = 0 Then Return
-            Dim peace = stored.Split(";"c)
-            If peace.Length <> 5 Then Return
+            Dim parts = stored.Split(";"c)
+            If parts.Length <> 5 Then Return
             Dim stamped As Date
-            If Not Date.TryParseExact(peace(0), "dd.MM.yyyy", Globalization.CultureInfo.InvariantCulture,
+            If Not Date.TryParseExact(parts(0), "dd.MM.yyyy", Globalization.CultureInfo.InvariantCulture,
                                       Globalization.DateTimeStyles.None, stamped) Then Return
             If stamped.Date <> Date.UtcNow.Date Then Return
 
-            MaxDoneWu = ParseLong(peace(1))
-            MaxTodoWu = ParseLong(peace(2))
-            MaxDoneSu = ParseLong(peace(3))
-            MaxTodoSu = ParseLong(peace(4))
+            MaxDoneWu = ParseLong(parts(1))
+            MaxTodoWu = ParseLong(parts(2))
+            MaxDoneSu = ParseLong(parts(3))
+            MaxTodoSu = ParseLong(parts(4))
         Catch ex As Exception
             _log.Write("SERVICE :: Load older data: " & ex.ToString())
         End Try
@@ -559,12 +559,12 @@ Public NotInheritable Class ControllerHost
                 ctx.SendObject(_settings.ReadAll(), HttpStatusCode.OK)
                 Return
             End If
-            Dim limit = _settings.Find(payload)
-            If limit Is Nothing Then
+            Dim definition = _settings.Find(payload)
+            If definition Is Nothing Then
                 ctx.SendError("Unknown setting '" & payload & "'. " & _settings.HelpText(), HttpStatusCode.NotFound)
                 Return
             End If
-            ctx.SendPair(limit.Label, _settings.ReadValue(limit), HttpStatusCode.OK)
+            ctx.SendPair(definition.Label, _settings.ReadValue(definition), HttpStatusCode.OK)
         ElseIf action = "s:" Then
             Dim separator = payload.IndexOf("="c)
             ' Refuses both a missing '=' and an empty name such as "=x". Example: "s: pwd = x"
@@ -575,20 +575,20 @@ Public NotInheritable Class ControllerHost
             End If
             Dim name = payload.Substring(0, separator).Trim()
             Dim value = payload.Substring(separator + 1).Trim()
-            Dim limit = _settings.Find(name)
-            If limit Is Nothing Then
+            Dim definition = _settings.Find(name)
+            If definition Is Nothing Then
                 ctx.SendError("Unknown setting '" & name & "'. " & _settings.HelpText(), HttpStatusCode.NotFound)
                 Return
             End If
             ' Validate returns Nothing when the value is accepted. Nothing is written before that.
-            Dim rejection = limit.Validate(value)
+            Dim rejection = definition.Validate(value)
             If rejection IsNot Nothing Then
                 ctx.SendError(rejection, HttpStatusCode.NotFound)
                 Return
             End If
-            _settings.WriteValue(limit, value)
-            Me._log.Write(ctx.ClientIp & " :: " & limit.Label & " set to " & value)
-            ctx.SendPair(limit.Label, value, HttpStatusCode.OK)
+            _settings.WriteValue(definition, value)
+            Me._log.Write(ctx.ClientIp & " :: " & definition.Label & " set to " & value)
+            ctx.SendPair(definition.Label, value, HttpStatusCode.OK)
         Else
             ctx.SendError("Use setting g:name to read or s:name=value to write. " & _settings.HelpText(), HttpStatusCode.NotFound)
         End If
