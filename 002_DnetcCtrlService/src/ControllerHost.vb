@@ -605,7 +605,7 @@ Public NotInheritable Class ControllerHost
             Dim json = _html.BuildData(ctx.ClientIp)
             If json Is Nothing Then
                 ' HttpStatusCode in .NET Framework has no named member for 429, hence the cast.
-                ctx.SendPair("Error", "Polling too fast", CType(429, HttpStatusCode))
+                ctx.SendPair("Error", "Polling too fast", CType(HtmlPresenter.TooManyRequests, HttpStatusCode))
                 Return
             End If
             ctx.Send(json, HttpStatusCode.OK, ControllerContentType.JSON)
