@@ -104,7 +104,7 @@ Public NotInheritable Class HtmlPresenter
         ' back to "" when the client ini has no id.
         Return New Dictionary(Of String, String) From {
             {"Version", modInfo.VersionX(True)},
-            {"Core", "3.00"},
+            {"Core", DnetcLogParser.CoreVersion},
             {"Name", Environment.MachineName},
             {"DataVersion", "2"},
             {"DNET_Path", _context.ClientPath},

@@ -268,7 +268,7 @@ Public NotInheritable Class QueryCommands
       ' All values go out as strings. ProjectType is the numeric value of the project enum.
       ctx.SendObject(New Dictionary(Of String, String) From {
         {"Version", VersionX(True)},
-        {"Core", "3.00"},
+        {"Core", DnetcLogParser.CoreVersion},
         {"Name", Environment.MachineName},
         {"DataVersion", "2"},
         {"DNET_Path", _context.ClientPath},
