@@ -106,7 +106,7 @@ Public Module SelfUpdate
   ''' <summary>Starts the replaced exe again, preferring the service over the direct start</summary>
   Private Sub RestartTarget(originalExePath As String)
     Try
-      Dim service As New ServiceProcess.ServiceController("Dnetc_Ctrl_Service")
+      Dim service As New ServiceProcess.ServiceController(ServiceMain.ServiceName)
       ' Reading Status throws when no such service exists, which leads to the direct start below.
       Dim status As ServiceProcess.ServiceControllerStatus = service.Status
       service.Start()
