@@ -228,11 +228,11 @@ Public NotInheritable Class AutomationRules
             If CheatEnabled("NoWuSpeedCheck") Then Return False
             Dim snapshot = _context.Parser.Snapshot
             Dim lastRate As Decimal = DnetcLogParser.KeysPerSecond(snapshot.LastRate)
-            Dim everageRate As Decimal = DnetcLogParser.KeysPerSecond(snapshot.SummaryRate)
+            Dim averageRate As Decimal = DnetcLogParser.KeysPerSecond(snapshot.SummaryRate)
             ' Example: a last rate of 3,000,000 against an average of 1,000,000 keys/s gives a
             ' ratio of 3 and counts as a crash; 2,900,000 does not. A zero on either side skips
             ' the check and clears the flag.
-            If lastRate = 0 OrElse everageRate = 0 OrElse (lastRate / everageRate) < DriverCrashRatio Then
+            If lastRate = 0 OrElse averageRate = 0 OrElse (lastRate / averageRate) < DriverCrashRatio Then
                 _driverCrash = False
                 Return False
             End If
@@ -240,7 +240,7 @@ Public NotInheritable Class AutomationRules
             ' pass sees normal rates; the restart itself never clears the flag.
             If _driverCrash Then Return True
 
-            Log.Write($"Detected a to big key difference and restarting the client (Current: {lastRate.ToString(CultureInfo.InvariantCulture)} vs. Avg.: {everageRate.ToString(CultureInfo.InvariantCulture)})")
+            Log.Write($"Detected a to big key difference and restarting the client (Current: {lastRate.ToString(CultureInfo.InvariantCulture)} vs. Avg.: {averageRate.ToString(CultureInfo.InvariantCulture)})")
             modLogParser.Parsed(3) = "0"
             modLogParser.Parsed(9) = "0"
             _driverCrash = True
@@ -479,17 +479,17 @@ Public NotInheritable Class AutomationRules
             If Not _context.Settings.ReadBool("backup") Then Exit Sub
             ' backuptime is compared with the growth of the done count since LastDone: with 10,
             ' done 126 against LastDone 115 backs up and 125 does not.
-            Dim settingsMinutes As Long = _context.Settings.ReadNumber("backuptime")
-            Dim wheels = ParsedLong(2)
-            Dim lastBackup As Long
+            Dim backupTime As Long = _context.Settings.ReadNumber("backuptime")
+            Dim done = ParsedLong(2)
+            Dim lastDone As Long
             ' LastDone is written by BufferBackup only after a copy succeeds; a missing or
             ' unreadable value counts as 0.
             If Not Long.TryParse(_context.Ini.Read(_context.ControllerIniPath, "Default", "LastDone", "0"),
-                                 NumberStyles.Integer, CultureInfo.InvariantCulture, lastBackup) Then
-                lastBackup = 0
+                                 NumberStyles.Integer, CultureInfo.InvariantCulture, lastDone) Then
+                lastDone = 0
             End If
             ' A done count below LastDone gives a negative difference and no backup.
-            If wheels - lastBackup <= settingsMinutes Then Exit Sub
+            If done - lastDone <= backupTime Then Exit Sub
             _backup.Run()
         Catch ex As Exception
             Log.WriteError(ex, "AutomationRules: backup")
