@@ -331,7 +331,6 @@ Public NotInheritable Class AutomationRules
         End If
 
         Dim stamp = Date.Now.ToString("yyyyMMdd-HHmmss", CultureInfo.InvariantCulture)
-        Dim units = unitCount.ToString("0", CultureInfo.InvariantCulture)
         ' The name is base_outKeys_stamp plus the extension; if that exists, _1, _2 and so on go
         ' before the extension until a free name is found.
         Dim destination = Path.Combine(_context.ClientPath,
