@@ -149,7 +149,7 @@ Public Module ServiceInstaller
     End Function
 
     ' The port of the local HTTP listeners.
-    Private Const AggregatorPort As Integer = 2828
+    Private Const ListenerPort As Integer = 2828
 
     ''' <summary>
     ''' Reserves the local HTTP prefixes for <paramref name="account"/>, so that
@@ -157,7 +157,7 @@ Public Module ServiceInstaller
     ''' never undoes registration.
     ''' </summary>
     Private Sub GrantUrlAcl(account As String)
-        For Each prefix In {$"http://localhost:{AggregatorPort}/", $"http://127.0.0.1:{AggregatorPort}/"}
+        For Each prefix In {$"http://localhost:{ListenerPort}/", $"http://127.0.0.1:{ListenerPort}/"}
             ' Idempotent: a stale reservation from a previous run would conflict.
             RunNetsh($"http delete urlacl url={prefix}")
             If RunNetsh($"http add urlacl url={prefix} user=""{account}""") = 0 Then
@@ -228,7 +228,7 @@ Public Module ServiceInstaller
         End Try
 
         ' Do not leave URL reservations behind for a service that is gone.
-        For Each prefix In {$"http://localhost:{AggregatorPort}/", $"http://127.0.0.1:{AggregatorPort}/"}
+        For Each prefix In {$"http://localhost:{ListenerPort}/", $"http://127.0.0.1:{ListenerPort}/"}
             ' The exit codes are ignored; a prefix that was never reserved makes netsh fail
             ' harmlessly.
             RunNetsh($"http delete urlacl url={prefix}")
