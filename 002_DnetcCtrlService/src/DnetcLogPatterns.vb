@@ -3,7 +3,7 @@ Imports System.Globalization
 
 ''' <summary>
 ''' The compiled regular expressions used to decode lines in a client
-''' log so that <see cref="DnetcProgress"/> can ingest what it finds there.
+''' log so that <see cref="DnetcLogParser"/> can ingest what it finds there.
 ''' One home for the patterns keeps the parser readable and means the
 ''' patterns can be unit-tested in isolation.
 ''' </summary>
