@@ -43,7 +43,7 @@ Public NotInheritable Class ClientController
     Private Function RunClientSwitch(switch As String, Optional status As DNetcStatus = DNetcStatus.update) As Boolean
         Dim exePath As String = Me.ExePath
         If exePath.Length = 0 OrElse Not File.Exists(exePath) Then
-            _log("ClientController: client not found at " & CStr(If(exePath.Length > 0, exePath, "(no path set)")))
+            _log("ClientController: client not found at " & If(exePath.Length > 0, exePath, "(no path set)"))
             Return False
         End If
 
