@@ -226,8 +226,7 @@ Public NotInheritable Class ParseScheduler
 
     Private Sub OnBufferChanged(sender As Object, e As FileSystemEventArgs)
         If e.ChangeType <> WatcherChangeTypes.Changed Then Return
-        Dim extension As String = ""
-        extension = Path.GetExtension(e.Name)
+        Dim extension As String = Path.GetExtension(e.Name)
         ' Only .r72 and .og2 files, matched case-insensitively, trigger a parse.
         If String.IsNullOrEmpty(extension) OrElse Not BufferExtensions.Any(Function(x) String.Equals(x, extension, StringComparison.OrdinalIgnoreCase)) Then Return
         RequestParse()
