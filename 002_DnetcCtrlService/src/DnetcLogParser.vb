@@ -1165,34 +1165,10 @@ Public NotInheritable Class DnetcLogParser
         End Sub
 
         Friend Property Day As String
-            Get
-                Return _Day
-            End Get
-            Set(ByVal Value As String)
-                _Day = Value
-            End Set
-        End Property
-        Private _Day As String
 
         Friend Property Packets As Long
-            Get
-                Return _Packets
-            End Get
-            Set(ByVal Value As Long)
-                _Packets = Value
-            End Set
-        End Property
-        Private _Packets As Long
 
         Friend Property StatsUnits As Decimal
-            Get
-                Return _StatsUnits
-            End Get
-            Set(ByVal Value As Decimal)
-                _StatsUnits = Value
-            End Set
-        End Property
-        Private _StatsUnits As Decimal
 
         Friend ReadOnly Property Count As Integer
             Get
