@@ -25,7 +25,10 @@ Public NotInheritable Class DnetcLogParser
     ' The first 24 lines after the anchor hold the data.
     Private Const WorkWindowLines As Integer = 24
 
-    ' Lines this short or shorter are never data. Also the most work-window lines kept as diagnostics.
+    ' Lines this short or shorter are never data.
+    Private Const ShortLineLength As Integer = 10
+
+    ' The most work-window lines kept as diagnostics.
     Private Const DiagnosticLines As Integer = 10
 
     ' Longest wait for a shared read of the log after a write burst, and the pause between retries.
@@ -266,7 +269,7 @@ Public NotInheritable Class DnetcLogParser
             Dim sLine As String = lines(index)
 
             ' Ignore lines too short to carry data.
-            If sLine.Length <= DiagnosticLines Then Continue For
+            If sLine.Length <= ShortLineLength Then Continue For
 
             ' Interpretable anywhere, whenever not diagnostic:
             '
@@ -825,7 +828,7 @@ Public NotInheritable Class DnetcLogParser
             ' Bottom up: only the last announcement counts.
             For index As Integer = lines.Length - 1 To 0 Step -1
                 Dim sLine As String = lines(index)
-                If sLine.Length <= DiagnosticLines Then Continue For
+                If sLine.Length <= ShortLineLength Then Continue For
                 If sLine.IndexOf("RC5-72", StringComparison.Ordinal) >= 0 Then
                     resolved = CrunchType.rc5_72
                     Exit For
