@@ -40,28 +40,28 @@ Public NotInheritable Class RequestContext
 
     Dim remote As String = context.Request.RemoteEndPoint?.ToString()
     If String.IsNullOrEmpty(remote) Then
-      _ClientIp = "?"
+      ClientIp = "?"
     Else
       '#The endpoint carries a :port, remove it
       Dim colon As Integer = remote.LastIndexOf(":"c)
-      _ClientIp = If(colon > 0, remote.Substring(0, colon), remote)
+      ClientIp = If(colon > 0, remote.Substring(0, colon), remote)
     End If
 
     Try
       Dim endpoint As System.Net.IPEndPoint = context.Request.RemoteEndPoint
       ' Loopback is taken from the socket endpoint, not from the address text above. Any failure
       ' reading it counts as not loopback.
-      _IsLoopback = endpoint IsNot Nothing AndAlso System.Net.IPAddress.IsLoopback(endpoint.Address)
+      IsLoopback = endpoint IsNot Nothing AndAlso System.Net.IPAddress.IsLoopback(endpoint.Address)
     Catch
-      _IsLoopback = False
+      IsLoopback = False
     End Try
 
     Dim site As String = context.Request.Headers("Sec-Fetch-Site")
     Dim origin As String = context.Request.Headers("Origin")
-    _IsCrossSite = (site IsNot Nothing AndAlso site <> "same-origin" AndAlso site <> "none") OrElse
-                   (origin IsNot Nothing AndAlso Not String.Equals(origin, context.Request.Url.GetLeftPart(UriPartial.Authority), StringComparison.OrdinalIgnoreCase))
+    IsCrossSite = (site IsNot Nothing AndAlso site <> "same-origin" AndAlso site <> "none") OrElse
+                  (origin IsNot Nothing AndAlso Not String.Equals(origin, context.Request.Url.GetLeftPart(UriPartial.Authority), StringComparison.OrdinalIgnoreCase))
 
-    _RawCommand = NormaliseCommand(context.Request.RawUrl)
+    RawCommand = NormaliseCommand(context.Request.RawUrl)
   End Sub
 
   ''' <summary>
