@@ -44,7 +44,7 @@ Public NotInheritable Class HtmlPresenter
         Dim partialData As Boolean = False
 
         ' Parsed: missing values are stored as empty strings.
-        Dim _Parsed As New Dictionary(Of String, String)()
+        Dim parsed As New Dictionary(Of String, String)()
         For slot As Integer = 0 To modLogParser.Parsed.Length - 1
             ' The empty string is written back into modLogParser.Parsed, so later calls see ""
             ' here rather than Nothing and no longer flag this slot as partial.
@@ -55,26 +55,26 @@ Public NotInheritable Class HtmlPresenter
 
             ' Keys come out as "Parsed(0)", "Parsed(1)" and so on, with invariant-culture
             ' digits.
-            _Parsed($"Parsed({slot.ToString(Globalization.CultureInfo.InvariantCulture)})") = modLogParser.Parsed(slot)
+            parsed($"Parsed({slot.ToString(Globalization.CultureInfo.InvariantCulture)})") = modLogParser.Parsed(slot)
         Next
 
-        _Parsed("CoreId") = modLogParser.CoreId.ToString(Globalization.CultureInfo.InvariantCulture)
+        parsed("CoreId") = modLogParser.CoreId.ToString(Globalization.CultureInfo.InvariantCulture)
 
         ' The tune limits.
-        _Parsed("MaxDoneWu") = _context.MaxDoneWu.ToString(Globalization.CultureInfo.InvariantCulture)
-        _Parsed("MaxTodoWu") = _context.MaxTodoWu.ToString(Globalization.CultureInfo.InvariantCulture)
-        _Parsed("MaxDoneSu") = _context.MaxDoneSu.ToString(Globalization.CultureInfo.InvariantCulture)
-        _Parsed("MaxTodoSu") = _context.MaxTodoSu.ToString(Globalization.CultureInfo.InvariantCulture)
+        parsed("MaxDoneWu") = _context.MaxDoneWu.ToString(Globalization.CultureInfo.InvariantCulture)
+        parsed("MaxTodoWu") = _context.MaxTodoWu.ToString(Globalization.CultureInfo.InvariantCulture)
+        parsed("MaxDoneSu") = _context.MaxDoneSu.ToString(Globalization.CultureInfo.InvariantCulture)
+        parsed("MaxTodoSu") = _context.MaxTodoSu.ToString(Globalization.CultureInfo.InvariantCulture)
 
         ' WorkLines: verbatim, missing values stored as empty strings.
-        Dim _WorkLines As New Dictionary(Of String, String)()
+        Dim workLines As New Dictionary(Of String, String)()
         For slot As Integer = 0 To modLogParser.WorkLines.Length - 1
             If modLogParser.WorkLines(slot) Is Nothing Then
                 modLogParser.WorkLines(slot) = ""
                 partialData = True
             End If
 
-            _WorkLines($"Workline({slot.ToString(Globalization.CultureInfo.InvariantCulture)})") = modLogParser.WorkLines(slot)
+            workLines($"Workline({slot.ToString(Globalization.CultureInfo.InvariantCulture)})") = modLogParser.WorkLines(slot)
         Next
 
         ' Stamps the update time and flags possible partial data into the
@@ -84,17 +84,17 @@ Public NotInheritable Class HtmlPresenter
         ' show one timestamp.
         Dim errorString As String = If(partialData, "Partial Data", "")
 
-        _Parsed("Error") = errorString
-        _Parsed("LastUpdate") = dataTimeStamp
-        _WorkLines("Error") = errorString
-        _WorkLines("LastUpdate") = dataTimeStamp
+        parsed("Error") = errorString
+        parsed("LastUpdate") = dataTimeStamp
+        workLines("Error") = errorString
+        workLines("LastUpdate") = dataTimeStamp
 
         ' The top-level keys "info", "parsed" and "worklines" must match the section ids in
         ' BuildPage, whose tbody ids the script fills.
         Return JsonConvert.SerializeObject(New Dictionary(Of String, Object) From {
             {"info", BuildInfo()},
-            {"parsed", _Parsed},
-            {"worklines", _WorkLines}
+            {"parsed", parsed},
+            {"worklines", workLines}
         })
     End Function
 
@@ -123,10 +123,10 @@ Public NotInheritable Class HtmlPresenter
     Private Function ClientVersion() As String
         ' This runs after the null slots were replaced in BuildData, but IsNullOrEmpty also
         ' covers a Nothing here.
-        Dim _ClientVersion As String = modLogParser.Parsed(28)
+        Dim version As String = modLogParser.Parsed(28)
 
         ' "0" and "N/A" count as unknown, so the executable is read instead.
-        If Not String.IsNullOrEmpty(_ClientVersion) AndAlso _ClientVersion <> "0" AndAlso _ClientVersion <> "N/A" Then Return _ClientVersion
+        If Not String.IsNullOrEmpty(version) AndAlso version <> "0" AndAlso version <> "N/A" Then Return version
 
         Try
             Dim exePath As String = IO.Path.Combine(_context.ClientPath, $"{_context.ClientExeName}.exe")
@@ -149,32 +149,32 @@ Public NotInheritable Class HtmlPresenter
     ' Per-client rate cap: a single Date.Now stamps both the new and the
     ' refresh slot so a first poll is never treated as a repeat.
     Private Function AllowPoll(clientIp As String) As Boolean
-        Dim _lastStamp As Date = Date.Now
+        Dim stamp As Date = Date.Now
         ' GetOrAdd returns the stored stamp. If it equals the stamp just taken, this call
         ' created the entry.
-        Dim _lastRefresh As Date = _lastActivity.GetOrAdd(clientIp, _lastStamp)
+        Dim lastRefresh As Date = _lastActivity.GetOrAdd(clientIp, stamp)
 
-        If _lastRefresh = _lastStamp Then Return True
+        If lastRefresh = stamp Then Return True
 
         ' For example, with the last accepted poll at 10:00:00.000, a poll at 10:00:03.200
         ' (3.2 s) is refused and one at 10:00:05.000 (5 s) is allowed. A refused poll leaves
         ' the stamp alone, so the window always counts from the last accepted poll.
-        If _lastStamp.Subtract(_lastRefresh).TotalSeconds < ClientTimeoutSeconds Then Return False
+        If stamp.Subtract(lastRefresh).TotalSeconds < ClientTimeoutSeconds Then Return False
 
-        _lastActivity(clientIp) = _lastStamp
+        _lastActivity(clientIp) = stamp
         Return True
     End Function
 
     Public Sub ForgetIdleClients(olderThan As TimeSpan)
         ' An entry stamped exactly at the cutoff is kept.
-        Dim _cutoff As Date = Date.Now.Subtract(olderThan)
+        Dim cutoff As Date = Date.Now.Subtract(olderThan)
 
         ' ToArray takes a copy, so entries can be removed while looping.
-        For Each _activity As KeyValuePair(Of String, Date) In _lastActivity.ToArray()
-            If _activity.Value >= _cutoff Then Continue For
+        For Each activity As KeyValuePair(Of String, Date) In _lastActivity.ToArray()
+            If activity.Value >= cutoff Then Continue For
 
             ' The removed value is discarded.
-            _lastActivity.TryRemove(_activity.Key, New Date)
+            _lastActivity.TryRemove(activity.Key, New Date)
         Next
     End Sub
 
@@ -209,18 +209,18 @@ Public NotInheritable Class HtmlPresenter
 
         ' Each pair is a JSON key and its heading. The key plus "Body" gives the tbody id that
         ' the script fills.
-        Dim _sections As String()() = {
+        Dim sections As String()() = {
             New String() {"info", "General information"},
             New String() {"parsed", "Parsed Data"},
             New String() {"worklines", "Work Lines"}
         }
 
-        For Each _section As String() In _sections
+        For Each section As String() In sections
             base.AppendLine("        <div class='section'>")
-            base.AppendLine($"            <h2>{_section(1)}</h2>")
+            base.AppendLine($"            <h2>{section(1)}</h2>")
             base.AppendLine("            <table>")
             base.AppendLine("                <thead><tr><th width=""20%"">Variable</th><th>Value</th></tr></thead>")
-            base.AppendLine($"                <tbody id='{_section(0)}Body'></tbody>")
+            base.AppendLine($"                <tbody id='{section(0)}Body'></tbody>")
             base.AppendLine("            </table>")
             base.AppendLine("        </div>")
         Next
@@ -234,71 +234,71 @@ Public NotInheritable Class HtmlPresenter
     End Function
 
     Private Shared Function BuildScript() As String
-        Dim _script As New StringBuilder()
+        Dim script As New StringBuilder()
 
-        _script.AppendLine("    <script>")
+        script.AppendLine("    <script>")
         ' This stops fetches from overlapping when a response is slower than the interval or
         ' "Refresh Now" is clicked during a fetch.
-        _script.AppendLine("        var inFlight = false;")
-        _script.AppendLine("        function setStale(on) {")
-        _script.AppendLine("            document.querySelectorAll('tbody').forEach(function (b) {")
-        _script.AppendLine("                b.classList.toggle('stale', on);")
-        _script.AppendLine("            });")
-        _script.AppendLine("            document.getElementById('status').textContent = on ? '(reconnecting)' : '';")
-        _script.AppendLine("        }")
-        _script.AppendLine("        function refreshData() {")
-        _script.AppendLine("            if (inFlight) { return; }")
-        _script.AppendLine("            inFlight = true;")
-        _script.AppendLine("            fetch('?data')")
-        _script.AppendLine("                .then(function (response) {")
+        script.AppendLine("        var inFlight = false;")
+        script.AppendLine("        function setStale(on) {")
+        script.AppendLine("            document.querySelectorAll('tbody').forEach(function (b) {")
+        script.AppendLine("                b.classList.toggle('stale', on);")
+        script.AppendLine("            });")
+        script.AppendLine("            document.getElementById('status').textContent = on ? '(reconnecting)' : '';")
+        script.AppendLine("        }")
+        script.AppendLine("        function refreshData() {")
+        script.AppendLine("            if (inFlight) { return; }")
+        script.AppendLine("            inFlight = true;")
+        script.AppendLine("            fetch('?data')")
+        script.AppendLine("                .then(function (response) {")
         ' Any non-OK answer, including the 429 for a poll inside the window, dims the tables.
         ' Returning null makes the next step skip the redraw.
-        _script.AppendLine("                    if (!response.ok) { setStale(true); return null; }")
-        _script.AppendLine("                    return response.json();")
-        _script.AppendLine("                })")
-        _script.AppendLine("                .then(function (data) {")
-        _script.AppendLine("                    if (!data) { return; }")
-        _script.AppendLine("                    setStale(false);")
-        _script.AppendLine("                    updateTable('parsedBody', data.parsed);")
-        _script.AppendLine("                    updateTable('worklinesBody', data.worklines);")
-        _script.AppendLine("                    updateTable('infoBody', data.info);")
-        _script.AppendLine("                })")
-        _script.AppendLine("                .catch(function (error) {")
-        _script.AppendLine("                    setStale(true);")
-        _script.AppendLine("                    console.error('Error fetching data:', error);")
-        _script.AppendLine("                })")
+        script.AppendLine("                    if (!response.ok) { setStale(true); return null; }")
+        script.AppendLine("                    return response.json();")
+        script.AppendLine("                })")
+        script.AppendLine("                .then(function (data) {")
+        script.AppendLine("                    if (!data) { return; }")
+        script.AppendLine("                    setStale(false);")
+        script.AppendLine("                    updateTable('parsedBody', data.parsed);")
+        script.AppendLine("                    updateTable('worklinesBody', data.worklines);")
+        script.AppendLine("                    updateTable('infoBody', data.info);")
+        script.AppendLine("                })")
+        script.AppendLine("                .catch(function (error) {")
+        script.AppendLine("                    setStale(true);")
+        script.AppendLine("                    console.error('Error fetching data:', error);")
+        script.AppendLine("                })")
         ' This runs after both success and catch, so the guard is always released.
-        _script.AppendLine("                .then(function () { inFlight = false; });")
-        _script.AppendLine("        }")
-        _script.AppendLine("        function updateTable(tbodyId, data) {")
-        _script.AppendLine("            var tbody = document.getElementById(tbodyId);")
+        script.AppendLine("                .then(function () { inFlight = false; });")
+        script.AppendLine("        }")
+        script.AppendLine("        function updateTable(tbodyId, data) {")
+        script.AppendLine("            var tbody = document.getElementById(tbodyId);")
         ' Old rows are cleared first, so keys missing from the new data disappear.
-        _script.AppendLine("            tbody.innerHTML = '';")
-        _script.AppendLine("            if (!data || Object.keys(data).length === 0) {")
-        _script.AppendLine("                var empty = tbody.insertRow().insertCell(0);")
-        _script.AppendLine("                empty.colSpan = 2;")
-        _script.AppendLine("                empty.textContent = 'No data available';")
-        _script.AppendLine("                return;")
-        _script.AppendLine("            }")
-        _script.AppendLine("            for (var key in data) {")
-        _script.AppendLine("                var row = tbody.insertRow();")
+        script.AppendLine("            tbody.innerHTML = '';")
+        script.AppendLine("            if (!data || Object.keys(data).length === 0) {")
+        script.AppendLine("                var empty = tbody.insertRow().insertCell(0);")
+        script.AppendLine("                empty.colSpan = 2;")
+        script.AppendLine("                empty.textContent = 'No data available';")
+        script.AppendLine("                return;")
+        script.AppendLine("            }")
+        script.AppendLine("            for (var key in data) {")
+        script.AppendLine("                var row = tbody.insertRow();")
         ' Using textContent means markup in log or work lines is displayed literally rather
         ' than parsed.
-        _script.AppendLine("                row.insertCell(0).textContent = key;")
-        _script.AppendLine("                var cell = row.insertCell(1);")
-        _script.AppendLine("                cell.textContent = data[key];")
+        script.AppendLine("                row.insertCell(0).textContent = key;")
+        script.AppendLine("                var cell = row.insertCell(1);")
+        script.AppendLine("                cell.textContent = data[key];")
         ' The Error row is highlighted only when it is non-empty; an empty value means ok.
-        _script.AppendLine("                if (key === 'Error' && data[key]) { cell.className = 'error'; }")
-        _script.AppendLine("            }")
-        _script.AppendLine("        }")
+        script.AppendLine("                if (key === 'Error' && data[key]) { cell.className = 'error'; }")
+        script.AppendLine("            }")
+        script.AppendLine("        }")
 
         ' 1000 × (5 + 1) gives 6000 ms between polls.
-        _script.AppendLine($"        setInterval(refreshData, {(1000 * (ClientTimeoutSeconds + 1)).ToString(Globalization.CultureInfo.InvariantCulture)});")
+        script.AppendLine($"        setInterval(refreshData, {(1000 * (ClientTimeoutSeconds + 1)).ToString(Globalization.CultureInfo.InvariantCulture)});")
         ' The first fetch starts as soon as the page loads, instead of after a full interval.
-        _script.AppendLine("        document.addEventListener('DOMContentLoaded', refreshData);")
-        _script.AppendLine("    </script>")
+        script.AppendLine("        document.addEventListener('DOMContentLoaded', refreshData);")
+        script.AppendLine("    </script>")
 
-        Return _script.ToString()
+        Return script.ToString()
     End Function
 
 End Class
