@@ -77,11 +77,11 @@ Public NotInheritable Class ClientVersionCatalog
             ' No exe means no version, and Detect then assumes CPU.
             If sExePath.Length = 0 OrElse Not File.Exists(sExePath) Then Return ""
 
-            Dim assemblyVersion As String = If(FileVersionInfo.GetVersionInfo(sExePath).FileVersion, "").Trim()
-            If assemblyVersion.Length = 0 Then Return ""
+            Dim fileVersion As String = If(FileVersionInfo.GetVersionInfo(sExePath).FileVersion, "").Trim()
+            If fileVersion.Length = 0 Then Return ""
 
             ' 2.9116.525.0 gives 2.9116.525, which matches a built-in key.
-            Dim sMaybeFullVersion As String = assemblyVersion.Replace("-"c, "."c)
+            Dim sMaybeFullVersion As String = fileVersion.Replace("-"c, "."c)
             Dim sSeparateValues As String() = sMaybeFullVersion.Split("."c)
             Dim digits As String() = sSeparateValues.Where(Function(part As String) part.Length > 0).ToArray()
             ' Empty parts are dropped, the first three parts make the version.
