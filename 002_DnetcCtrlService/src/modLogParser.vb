@@ -192,18 +192,18 @@ Module modLogParser
     End Function
 
     Public Function DnetState() As String
-        Dim ds As String = ""
-        Dim shs As String = Parsed(12)
+        Dim state As String = ""
+        Dim runState As String = Parsed(12)
         ' Any other value, including "0" after a reset, reports Running.
-        Select Case shs
+        Select Case runState
             Case "2"
-                ds = "Shutdown"
+                state = "Shutdown"
             Case "1"
-                ds = "Paused"
+                state = "Paused"
             Case Else
-                ds = "Running"
+                state = "Running"
         End Select
-        Return ds
+        Return state
     End Function
 
     ''' <summary>Tests internet/LAN connectivity by cycling through a list of hosts.</summary>
