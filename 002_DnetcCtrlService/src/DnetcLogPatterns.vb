@@ -279,10 +279,10 @@ Friend NotInheritable Class DnetcLogPatterns
         ' Time-bearing formats are tried first. The date-only ones serve the "date" group of
         ' Stamp. "Feb 29" fails in a non-leap year.
         For Each probe As String In {"MMM d HH:mm:ss", "MMM dd HH:mm:ss", "MMM d", "MMM dd"}
-            Dim seek As String = "yyyy " & probe
+            Dim format As String = "yyyy " & probe
             If Date.TryParseExact(
                     y.ToString(CultureInfo.InvariantCulture) & " " & body,
-                    seek,
+                    format,
                     CultureInfo.InvariantCulture,
                         DateTimeStyles.None,
                         result) Then
